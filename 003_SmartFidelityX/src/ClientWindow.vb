@@ -1,0 +1,3 @@
+Partial Public Class ClientWindow
+    Inherits System.Windows.Window
+End Class

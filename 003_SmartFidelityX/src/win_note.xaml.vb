@@ -1,0 +1,114 @@
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Input
+Imports MySql.Data.MySqlClient
+
+Partial Public Class CustomerNoteWindow
+
+    '*****************************************************************************************
+    ' DEFINIZIONE PUBBLICA DELLE VARIABILI
+    '*****************************************************************************************
+    Public RecId As Integer = 0
+
+    '*****************************************************************************************
+    ' EVENTO LOAD
+    '*****************************************************************************************
+    Private Sub Win_Cliente_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
+        Me.Cursor = Cursors.Wait
+        ' RecId must be above zero before the window is shown, or the window closes at once
+        ' without restoring its saved position.
+        If RecId > 0 Then
+            Base.Finestre_Load(Me, Me.Name, False)
+            Record_Load()
+        Else
+            Me.Close()
+        End If
+        Me.Cursor = Cursors.Arrow
+    End Sub
+
+    '*****************************************************************************************
+    ' EVENTO CLOSING
+    '*****************************************************************************************
+    Private Sub Win_Cliente_Closing(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
+        ' This runs on every close, including the early closes from Loaded and Record_Load.
+        Base.Finestre_Save(Me, Me.Name)
+    End Sub
+
+    '*****************************************************************************************
+    ' CARICAMENTO DEL RECORD
+    '*****************************************************************************************
+    Public Sub Record_Load()
+
+
+        ' Any of the three connections may be Nothing, so every close below is guarded on both
+        ' paths.
+        Dim Cn_Sql As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
+        Dim Cn_Acc As OleDb.OleDbConnection = Database.Access.Apri_Connessione
+        Dim Cn_MyS As MySqlConnection = Database.MySql.Apri_Connessione
+
+        Dim Rec As New db_clienti_note(RecId, Cn_Sql, Cn_Acc, Cn_MyS)
+
+        ' An Id different from the one requested means the note was not found. Unlike the movement
+        ' window, RecId keeps its value here.
+        If Rec.Id <> RecId Then
+            If Cn_Sql IsNot Nothing Then
+                Cn_Sql.Close()
+            End If
+            If Cn_Acc IsNot Nothing Then
+                Cn_Acc.Close()
+            End If
+            If Cn_MyS IsNot Nothing Then
+                Cn_MyS.Close()
+            End If
+            Me.Close()
+            Exit Sub
+        End If
+
+        Me.ClientLabel.Content = Rec.Cliente_Tx
+        ' DataOra is read as yyyyMMddHHmmss and shown as dd/MM/yyyy HH:mm:ss. A shorter string
+        ' leaves the missing pieces empty.
+        Me.DateLabel.Content = Mid(Rec.DataOra, 7, 2) + "/" +
+                               Mid(Rec.DataOra, 5, 2) + "/" +
+                               Mid(Rec.DataOra, 1, 4) + " " +
+                               Mid(Rec.DataOra, 9, 2) + ":" +
+                               Mid(Rec.DataOra, 11, 2) + ":" +
+                               Mid(Rec.DataOra, 13, 2)
+        Me.L_Not_2.Content = Rec.Testo
+
+        Me.Title = "Scheda Annotazione Cliente"
+
+        If Cn_Sql IsNot Nothing Then
+            Cn_Sql.Close()
+        End If
+        If Cn_Acc IsNot Nothing Then
+            Cn_Acc.Close()
+        End If
+        If Cn_MyS IsNot Nothing Then
+            Cn_MyS.Close()
+        End If
+
+
+    End Sub
+
+    '*****************************************************************************************
+    ' FORMATTAZIONE DEL RECORD
+    '*****************************************************************************************
+    Public Function Record_Load_Data(Data As String)
+
+        ' Empty or Nothing input returns an empty string. Anything else is formatted like
+        ' DateLabel.
+        If Data > "" Then
+            Dim Dataora As String = Mid(Data, 7, 2) + "/" +
+                                    Mid(Data, 5, 2) + "/" +
+                                    Mid(Data, 1, 4) + " " +
+                                    Mid(Data, 9, 2) + ":" +
+                                    Mid(Data, 11, 2) + ":" +
+                                    Mid(Data, 13, 2)
+            Return Dataora
+        Else
+            Return ""
+        End If
+
+    End Function
+
+End Class
