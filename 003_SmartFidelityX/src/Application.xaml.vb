@@ -32,7 +32,7 @@ Partial Public Class Application : Inherits System.Windows.Application
     Public Db_Pwd As String = ""
     Public Db_Con As String = ""
 
-    Public AccessDatabase As New Database2
+    Public mdb As New Database2
 
     'Chiave
     Public Lic_Id As Integer = 0

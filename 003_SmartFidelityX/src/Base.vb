@@ -9,6 +9,20 @@ Imports System.Windows.Media
 
 Public Class Base
 
+    Public Enum OnOff
+        [ON] = 1
+    End Enum
+
+    Public Enum Tab_Archivio
+        Note = 0
+    End Enum
+
+    ' The indexes of the publicity combo: 0 "No", 1 "Solo Mailing", 2 "Solo Sms", 3 "Mailing e Sms".
+    Public Enum TipoInvioPub
+        No_Fidelity = 0
+        NoMail = 2
+    End Enum
+
     Public Shared Function Path() As String
         Dim app_path As String
         app_path = System.Reflection.Assembly.GetExecutingAssembly().Location
@@ -251,7 +265,7 @@ Public Class Base
         Dim view As GridView = liv.View
         Dim bu As New StringBuilder
 
-        For x = 0 To view.Columns.Count - 1
+        For x As Integer = 0 To view.Columns.Count - 1
             bu.Append(view.Columns(x).Header & vbTab)
             bu.Append(view.Columns(x).ActualWidth & vbTab)
         Next
@@ -272,7 +286,7 @@ Public Class Base
         Dim view As GridView = liv.View
 
 
-        For x = 0 To view.Columns.Count - 1
+        For x As Integer = 0 To view.Columns.Count - 1
             view.Columns(x).Width = 0
             If view.Columns(x).Header.ToString.ToLower <> "id" Then view.Columns(x).Width = Double.NaN
 
@@ -282,11 +296,11 @@ Public Class Base
     Public Shared Sub Colonne_Adatta2(ByVal liv As ListView)
         Dim view As GridView = liv.View
         Dim tot As Integer = 0
-        For x = 0 To view.Columns.Count - 1
+        For x As Integer = 0 To view.Columns.Count - 1
             If view.Columns(x).Header.ToString.ToLower <> "id" Then tot += view.Columns(x).ActualWidth
         Next
         Dim perc As Single = (liv.ActualWidth - 15) / tot
-        For x = 0 To view.Columns.Count - 1
+        For x As Integer = 0 To view.Columns.Count - 1
             If view.Columns(x).Header.ToString.ToLower <> "id" Then view.Columns(x).Width = view.Columns(x).ActualWidth * perc
         Next
     End Sub

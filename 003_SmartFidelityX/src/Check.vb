@@ -6,6 +6,11 @@ Imports System.Windows.Controls
 ''' failure, and it leaves "er" in the control's Tag so the failing field stays marked.
 ''' </summary>
 Public Class Check
+
+    Public Enum TipoTesto
+        Libero = 0
+    End Enum
+
     ''' <summary>
     ''' Required-text check. Leading and trailing spaces do not count, so "  ab " has length 2
     ''' against min, and text of spaces alone counts as empty.

@@ -17,6 +17,11 @@ Public Class Database
         MdbAccess = 1
         SqlServer = 2
         MySql = 4
+        Access = MdbAccess
+        AccessDb = MdbAccess
+        MsSql = SqlServer
+        MsSqlServer = SqlServer
+        MySqlDb = MySql
     End Enum
     Public Shared Function Elenco_Nomi() As ArrayList
         Dim Ris As New ArrayList

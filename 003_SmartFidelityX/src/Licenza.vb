@@ -2,6 +2,11 @@ Imports System.Windows
 
 Public Class Licenza
 
+    ' What Connessione returns.
+    Public Enum EsitoTestConnessione
+        Ok = 0
+    End Enum
+
     Public Shared Function Connessione() As Integer ' codice errore
         Dim ret As String = Web.InviaPost(My.Application.Web & "attiva.aspx?go", "")
         If ret.Length <> 16 Then
@@ -17,7 +22,7 @@ Public Class Licenza
     End Function
     Public Shared Function Check(ByVal cod As String, ByVal wiz As Boolean) As Boolean
         If Connessione() = 0 Then
-            Diagnostics.Debug.WriteLine(My.Application.Web & "attiva_sms.aspx?sof=" & My.Application.SoftwareId & "&lic=" & cod & "&mac=" & SystemInfo.MacAddress & "&ver=" & My.Application.SoftwareVer)
+            System.Diagnostics.Debug.WriteLine(My.Application.Web & "attiva_sms.aspx?sof=" & My.Application.SoftwareId & "&lic=" & cod & "&mac=" & SystemInfo.MacAddress & "&ver=" & My.Application.SoftwareVer)
             Dim ret() As String = Strings.Split(Web.InviaPost(My.Application.Web & "attiva_sms.aspx?sof=" & My.Application.SoftwareId & "&lic=" & cod & "&mac=" & SystemInfo.MacAddress & "&ver=" & My.Application.SoftwareVer, ""), vbTab)
             Select Case ret(0)
                 Case "lic_ok"

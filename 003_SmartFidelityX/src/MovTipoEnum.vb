@@ -17,4 +17,13 @@ Public Enum MovTipoEnum
     Punti_Ass_Scarico = 7
     Credito_Ass_Carico = 8
     Credito_Ass_Scarico = 9
+    AcquistoCliente = Acquisto
+    CaricoPunti = Punti_Carico
+    ScaricoPunti = Punti_Scarico
+    CaricoCredito = Credito_Carico
+    ScaricoCredito = Credito_Scarico
+    CaricoPuntiAssociazione = Punti_Ass_Carico
+    ScaricoPuntiAssociazione = Punti_Ass_Scarico
+    CaricoCreditoAssociazione = Credito_Ass_Carico
+    ScaricoCreditoAssociazione = Credito_Ass_Scarico
 End Enum

@@ -290,7 +290,7 @@ Public Class db_associazioni
     End Sub
 
     'trova
-    Sub New(ByVal recid As Integer, ogg_sql As SqlClient.SqlConnection, ogg_ole As OleDb.OleDbConnection, ogg_mys As MySql.Data.MySqlClient.MySqlConnection, card As String)
+    Sub New(ByVal recid As Integer, ogg_sql As SqlClient.SqlConnection, ogg_ole As OleDb.OleDbConnection, ogg_mys As MySql.Data.MySqlClient.MySqlConnection, Optional card As String = "")
         dbInizializza(Me, Tabella_Type())
         If recid > 0 Then
             Id = recid

@@ -916,15 +916,15 @@ Public Class HomeWindow
                 Dim pTimer() As Object = {Now(), False}
                 ' A new thread is started each minute while the option is set. BackUp_Go gets the
                 ' current time and False as its arguments.
-                Dim myThreadDelegate As New Threading.ThreadStart(Sub() My.Application.BackUp_Go(pTimer))
-                Dim myThread As New Threading.Thread(myThreadDelegate)
+                Dim myThreadDelegate As New System.Threading.ThreadStart(Sub() My.Application.BackUp_Go(pTimer))
+                Dim myThread As New System.Threading.Thread(myThreadDelegate)
                 myThread.Start()
             End If
 
             If My.Application.Opz_Backup(5) > "" Then
                 Dim pTimer() As Object = {Now(), False}
-                Dim myThreadDelegate As New Threading.ThreadStart(Sub() My.Application.Bck_temp(pTimer))
-                Dim myThread As New Threading.Thread(myThreadDelegate)
+                Dim myThreadDelegate As New System.Threading.ThreadStart(Sub() My.Application.Bck_temp(pTimer))
+                Dim myThread As New System.Threading.Thread(myThreadDelegate)
                 myThread.Start()
             End If
         End If

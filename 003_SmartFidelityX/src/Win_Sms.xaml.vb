@@ -405,7 +405,7 @@ Partial Public Class SmsWindow
                 Tab_Invio.Focus()
                 Btn_Next.ToolTip = "Invia SMS"
                 Dim im As System.Windows.Media.ImageSource
-                Image(im, "/SmartFidelityX;component/Img/Icon/ok.png")
+                Base.Image(im, "/SmartFidelityX;component/Img/Icon/ok.png")
                 Img_Next.Source = im
 
             Case Tab_Invio.IsSelected
@@ -425,7 +425,7 @@ Partial Public Class SmsWindow
             Case Tab_Invio.IsSelected
                 Tab_Destinatario.Focus()
                 Dim im As System.Windows.Media.ImageSource
-                Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
+                Base.Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
                 Img_Next.Source = im
                 Btn_Next.ToolTip = "Avanti"
             Case Tab_Destinatario.IsSelected
@@ -491,26 +491,26 @@ Partial Public Class SmsWindow
             Case Tab_Scheda.Name
                 Btn_Back.Visibility = Windows.Visibility.Hidden
                 Dim im As System.Windows.Media.ImageSource
-                Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
+                Base.Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
                 Img_Next.Source = im
                 Btn_Next.ToolTip = "Avanti"
             Case Tab_Filtro.Name
                 Btn_Back.Visibility = Windows.Visibility.Visible
                 Dim im As System.Windows.Media.ImageSource
-                Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
+                Base.Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
                 Img_Next.Source = im
                 Btn_Next.ToolTip = "Avanti"
             Case Tab_Destinatario.Name
                 Btn_Back.Visibility = Windows.Visibility.Visible
                 Dim im As System.Windows.Media.ImageSource
-                Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
+                Base.Image(im, "/SmartFidelityX;component/Img/Icon/next.png")
                 Img_Next.Source = im
                 Btn_Next.ToolTip = "Avanti"
             Case Tab_Invio.Name
                 Btn_Next.ToolTip = "Invia SMS"
                 Btn_Back.Visibility = Windows.Visibility.Visible
                 Dim im As System.Windows.Media.ImageSource
-                Image(im, "/SmartFidelityX;component/Img/Icon/ok.png")
+                Base.Image(im, "/SmartFidelityX;component/Img/Icon/ok.png")
                 Img_Next.Source = im
         End Select
     End Sub

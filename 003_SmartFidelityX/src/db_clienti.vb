@@ -127,7 +127,7 @@ Public Class db_clienti
     ' costruttore estensione
     Public Sub New(recid As Integer, _
                    ogg_sql As SqlConnection, ogg_ole As OleDbConnection, ogg_mys As MySqlConnection, _
-                   card As String, codice As String)
+                   Optional card As String = "", Optional codice As String = "")
         ' predispongo i valori iniziali
         dbInizializza(Me, Tabella_Type)
 

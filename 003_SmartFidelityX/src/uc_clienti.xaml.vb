@@ -118,7 +118,7 @@ Public Class Uc_Clienti
         sqlstr = "SELECT * FROM db_clienti " & sqlWere.ToString
         Base.Archivio(sqlstr, Liv_Cli, L_Stat)
 
-        If System.IO.File.Exists(Path() & "DindoStats.mdb") Then
+        If System.IO.File.Exists(Base.Path() & "DindoStats.mdb") Then
             Btn_Imp.Visibility = Windows.Visibility.Visible
         Else
             Btn_Imp.Visibility = Windows.Visibility.Collapsed

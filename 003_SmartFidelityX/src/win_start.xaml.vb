@@ -31,8 +31,8 @@ Public Class StartWindow
         L_Desc.Content = "Benvenuti in " & My.Application.Pers_Nome
         l_ben.Content = ""
         Try
-            If System.IO.File.Exists(Path() & "\info.dat") = True Then
-                l_ben.Content = Crypt.DecryptString128Bit(leggi_file(Path() & "\info.dat"), Crypt.BeneficiaryKeyBytes)
+            If System.IO.File.Exists(Base.Path() & "\info.dat") = True Then
+                l_ben.Content = Crypt.DecryptString128Bit(leggi_file(Base.Path() & "\info.dat"), Crypt.BeneficiaryKeyBytes)
             End If
         Catch ex As Exception
 
@@ -49,7 +49,7 @@ Public Class StartWindow
                     End If
                 End If
             End If
-            If System.IO.File.Exists(Path() & "\smithhtmleditor.config.xml") = False Then
+            If System.IO.File.Exists(Base.Path() & "\smithhtmleditor.config.xml") = False Then
                 processi_estrai("smithhtmleditor.config.xml")
             End If
 
@@ -415,7 +415,7 @@ Public Class StartWindow
     End Sub
 
     Private Sub Make_Console()
-        Dim percorso As String = Path()
+        Dim percorso As String = Base.Path()
         Dim resource As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(System.Reflection.Assembly.GetExecutingAssembly().GetName().Name.ToString() & ".fidupdate.exe")
         Dim file_bytes(resource.Length - 1) As Byte
 
@@ -437,7 +437,7 @@ Public Class StartWindow
     End Sub
 
     Private Sub Make_Download(ByVal prop() As Object)
-        Dim percorso As String = Path()
+        Dim percorso As String = Base.Path()
         If File.Exists(percorso & "\ifid.upd") Then
             File.Delete(percorso & "\ifid.upd")
         End If
