@@ -10,61 +10,6 @@ Imports System.Windows.Controls
 Partial Public Class ClientWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents Win_Cliente As ClientWindow
-    Friend WithEvents Tab_Scheda As System.Windows.Controls.TabItem
-    Friend WithEvents Row_Bc As System.Windows.Controls.RowDefinition
-    Friend WithEvents L_Bc As System.Windows.Controls.Label
-    Friend WithEvents L_Cog As System.Windows.Controls.Label
-    Friend WithEvents L_Nom As System.Windows.Controls.Label
-    Friend WithEvents L_Sex As System.Windows.Controls.Label
-    Friend WithEvents L_Nas As System.Windows.Controls.Label
-    Friend WithEvents L_CFi As System.Windows.Controls.Label
-    Friend WithEvents L_Ass As System.Windows.Controls.Label
-    Friend WithEvents L_Cre As System.Windows.Controls.Label
-    Friend WithEvents L_Sco As System.Windows.Controls.Label
-    Friend WithEvents L_Pun As System.Windows.Controls.Label
-    Friend WithEvents L_Gru As System.Windows.Controls.Label
-    Friend WithEvents L_Ami As System.Windows.Controls.Label
-    Friend WithEvents T_Bc As System.Windows.Controls.TextBox
-    Friend WithEvents SurnameTextBox As System.Windows.Controls.TextBox
-    Friend WithEvents NameTextBox As System.Windows.Controls.TextBox
-    Friend WithEvents Co_Sex As System.Windows.Controls.ComboBox
-    Friend WithEvents Data1 As Microsoft.Windows.Controls.DatePicker
-    Friend WithEvents T_CFi As System.Windows.Controls.TextBox
-    Friend WithEvents T_Cre As System.Windows.Controls.Label
-    Friend WithEvents T_Sco As System.Windows.Controls.Label
-    Friend WithEvents T_Pun As System.Windows.Controls.Label
-    Friend WithEvents Co_Ami As System.Windows.Controls.ComboBox
-    Friend WithEvents Co_Ass As System.Windows.Controls.ComboBox
-    Friend WithEvents Check_Gruppi As System.Windows.Controls.ListBox
-    Friend WithEvents Btn_PriAss As System.Windows.Controls.Button
-    Friend WithEvents AmcAdd As System.Windows.Controls.Image
-    Friend WithEvents AmcDel As System.Windows.Controls.Image
-    Friend WithEvents L_ami2 As System.Windows.Controls.Label
-    Friend WithEvents Tab_Indirizzo As System.Windows.Controls.TabItem
-    Friend WithEvents L_Ind As System.Windows.Controls.Label
-    Friend WithEvents L_Cit As System.Windows.Controls.Label
-    Friend WithEvents L_Naz As System.Windows.Controls.Label
-    Friend WithEvents L_Tel As System.Windows.Controls.Label
-    Friend WithEvents L_Fax As System.Windows.Controls.Label
-    Friend WithEvents L_Cel As System.Windows.Controls.Label
-    Friend WithEvents L_Mai As System.Windows.Controls.Label
-    Friend WithEvents L_Aut As System.Windows.Controls.Label
-    Friend WithEvents T_Ind As System.Windows.Controls.TextBox
-    Friend WithEvents T_Civ As System.Windows.Controls.TextBox
-    Friend WithEvents T_Cap As System.Windows.Controls.TextBox
-    Friend WithEvents T_Cit As System.Windows.Controls.TextBox
-    Friend WithEvents T_Pro As System.Windows.Controls.TextBox
-    Friend WithEvents T_Naz As System.Windows.Controls.TextBox
-    Friend WithEvents T_Tel As System.Windows.Controls.TextBox
-    Friend WithEvents T_Fax As System.Windows.Controls.TextBox
-    Friend WithEvents T_Cel As System.Windows.Controls.TextBox
-    Friend WithEvents EmailTextBox As System.Windows.Controls.TextBox
-    Friend WithEvents PublicityComboBox As System.Windows.Controls.ComboBox
-    Friend WithEvents Tab_Mov As System.Windows.Controls.TabItem
-    Friend WithEvents Menu_Mov As System.Windows.Controls.ContextMenu
-    Friend WithEvents Menu_Mov_Send As System.Windows.Controls.MenuItem
-
 #Region "Invia Sms"
     Private Sub Btn_SSms_Send_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         ' Index 0 and index 1 both mean the customer refused SMS, so only a later choice in

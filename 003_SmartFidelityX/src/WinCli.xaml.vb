@@ -8,25 +8,6 @@ Partial Public Class ClientWindow
 
     Public datip As DatiPersonali
 
-    Friend WithEvents Tab_Cli As System.Windows.Controls.TabControl
-    Friend WithEvents Liv_Cli_Mov As System.Windows.Controls.ListView
-    Friend WithEvents Menu_Mov_Rec As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Del As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_00 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_01 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_02 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_03 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_04 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_05 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_06 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_07 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_08 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_09 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_10 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_11 As System.Windows.Controls.MenuItem
-    Friend WithEvents Menu_Mov_Send_12 As System.Windows.Controls.MenuItem
-    Friend WithEvents SubjectTextBox As System.Windows.Controls.TextBox
-
     ''' <summary>
     ''' Picks the matching alarm message for the client, logs it, and queues or sends it by mail
     ''' and/or SMS.
