@@ -304,6 +304,82 @@ Partial Public Class SmsWindow
         Return Ok
     End Function
 
+    ''' <summary>
+    ''' Writes the db_sms row that Send_Sms.exe sends: the ticked ids in Sms_Send as "-12-45-", the
+    ''' chosen send time in Invio_data (now, when no date is chosen) and the filters that
+    ''' Record_Load reads back. With invia, Send_DataOra is the time of saving and the row is due;
+    ''' without it, Send_DataOra stays empty and the row is a draft.
+    ''' </summary>
+    Private Sub Record_Save(ByVal invia As Boolean)
+
+        ' If the recipient list was never filled, the ids loaded with the record are kept.
+        Dim Tb_Cli As DataTable = CType(CustomerList.DataContext, DataTable)
+        If Tb_Cli IsNot Nothing Then
+            Elenco_Id = ""
+            For a As Integer = 0 To Tb_Cli.Rows.Count - 1
+                If Tb_Cli.Rows(a)("attivo") = True Then Elenco_Id = Elenco_Id & "-" & Tb_Cli.Rows(a)("id")
+            Next
+            If Elenco_Id > "" Then Elenco_Id = Elenco_Id & "-"
+        End If
+
+        If Data1.Text > "" Then
+            Data_invio = CDate(Data1.Text & " " & Val(T_Sms_Ora.Text) & ":" & Val(T_Sms_Minuti.Text))
+        Else
+            Data_invio = Now
+        End If
+
+        Dim Cn_Sql As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
+        Dim Cn As OleDb.OleDbConnection = Database.Access.Apri_Connessione
+        Dim Cn_My As MySqlConnection = Database.MySql.Apri_Connessione
+
+        Dim Elem As New db_sms
+        If RecId > 0 Then Elem = New db_sms(RecId, Cn_Sql, Cn, Cn_My)
+
+        Elem.Corpo = T_Txt.Text.Trim
+        Elem.TipoInvio = 1
+        Elem.Mittente = My.Application.Opz_Sms
+        Elem.Gruppi = ""
+        Elem.Sesso = GenderCombo.SelectedIndex
+        Elem.Eta = AgeCombo.SelectedIndex
+        Elem.Residenza = Co_Res.Text
+        Elem.Associazione = GroupCombo.SelectedIndex
+        Elem.Acquisto = AcquisitionCombo.SelectedIndex
+        Elem.Compleanno = BirthdayCombo.SelectedIndex
+        Elem.Invio_data = Format(Data_invio, "yyyyMMddHHmmss")
+        Elem.Invio_ora = ""
+        If invia = True Then
+            Elem.Send_DataOra = Format(Now(), "yyyyMMddHHmmss")
+        Else
+            Elem.Send_DataOra = ""
+        End If
+        Elem.Sms_Ok = ""
+        Elem.Sms_Er = ""
+        Elem.OnOff = 1
+        Elem.Sms_Send = Elenco_Id
+
+        If Elem.Id > 0 Then
+            Elem.Rec_Mod(Cn_Sql, Cn, Cn_My)
+        Else
+            Elem.Rec_Add(Cn_Sql, Cn, Cn_My)
+        End If
+        RecId = Elem.Id
+
+        If Cn_Sql IsNot Nothing Then Cn_Sql.Close()
+        If Cn IsNot Nothing Then Cn.Close()
+        If Cn_My IsNot Nothing Then Cn_My.Close()
+
+        If invia = True Then
+            MessageBox.Show("Invio SMS programmato con successo", "Conferma Invio", MessageBoxButton.OK, MessageBoxImage.Information)
+        Else
+            MessageBox.Show("Salvataggio SMS effettuato con successo", "Conferma Salvataggio", MessageBoxButton.OK, MessageBoxImage.Information)
+        End If
+
+        ' Aggiorna lista
+        My.Application.WinHome.Uc_Sms.Archivio()
+
+        IsMod = False
+    End Sub
+
     Private Sub Co_Dest_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
 
         If IsLoad Then Exit Sub
