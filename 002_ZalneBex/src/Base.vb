@@ -13,7 +13,7 @@ Public Class Base
 
         str = System.Reflection.Assembly.GetExecutingAssembly().Location
 
-        str = Mid$(str, 1, InStrRev(str, "\"))
+        str = Mid$(str, 1, Math.Max(InStrRev(str, "\"), InStrRev(str, IO.Path.DirectorySeparatorChar)))
 
         Return str
 
@@ -25,7 +25,7 @@ Public Class Base
 
         str = System.Reflection.Assembly.GetExecutingAssembly().Location
 
-        str = Mid$(str, InStrRev(str, "\") + 1)
+        str = Mid$(str, Math.Max(InStrRev(str, "\"), InStrRev(str, IO.Path.DirectorySeparatorChar)) + 1)
 
         Return str
 
@@ -209,7 +209,7 @@ Public Class Base
 
     End Function
 
-    Private Shared Function Sql_Testo(ByVal s As String) As String
+    Friend Shared Function Sql_Testo(ByVal s As String) As String
 
         If My.Application.Db_Tip = DbTipoEnum.MySql Then
             s = Replace(s, "\", "\\")

@@ -435,9 +435,9 @@ Public Class Database
             Try
                 Dim mys_cmd As MySqlCommand = New MySqlCommand("SHOW TABLE STATUS FROM " & Db_Nam, mys_con)
                 Dim mys_dtr As MySqlDataReader = mys_cmd.ExecuteReader
-                If mys_dtr.Read Then
+                Do While mys_dtr.Read
                     mys_arr.Add(mys_dtr.Item("Name").ToString)
-                End If
+                Loop
                 mys_dtr.Close()
             Catch ex As Exception
             End Try
@@ -454,6 +454,7 @@ Public Class Database
             Next
 
             mys_con.Close()
+            Return True
 
         End Function
 
@@ -827,8 +828,8 @@ Public Class Database
                     Case "int" : str.Append(Replace(CType((0 + Valori.Item(j)), String), ",", "."))
                     Case "flo" : str.Append(Replace(CType((0 + Valori.Item(j)), String), ",", "."))
                     Case "rea" : str.Append(Replace(CType((0 + Valori.Item(j)), String), ",", "."))
-                    Case "ntx" : str.Append("'" & Replace(Valori.Item(j), "'", "''") & "'")
-                    Case "txt" : str.Append("'" & Replace(Valori.Item(j), "'", "''") & "'")
+                    Case "ntx" : str.Append("'" & Base.Sql_Testo(Valori.Item(j)) & "'")
+                    Case "txt" : str.Append("'" & Base.Sql_Testo(Valori.Item(j)) & "'")
                 End Select
             Next
 
@@ -879,8 +880,8 @@ Public Class Database
                     Case "int" : str.Append(ele_campo(0).ToLower & " = " & 0 + Valori.Item(j))
                     Case "flo" : str.Append(ele_campo(0).ToLower & " = " & Replace(0 + Valori.Item(j), ",", "."))
                     Case "rea" : str.Append(ele_campo(0).ToLower & " = " & Replace(0 + Valori.Item(j), ",", "."))
-                    Case "ntx" : str.Append(ele_campo(0).ToLower & " = '" & Replace(Valori.Item(j), "'", "''") & "'")
-                    Case "txt" : str.Append(ele_campo(0).ToLower & " = '" & Replace(Valori.Item(j), "'", "''") & "'")
+                    Case "ntx" : str.Append(ele_campo(0).ToLower & " = '" & Base.Sql_Testo(Valori.Item(j)) & "'")
+                    Case "txt" : str.Append(ele_campo(0).ToLower & " = '" & Base.Sql_Testo(Valori.Item(j)) & "'")
                 End Select
             Next
 

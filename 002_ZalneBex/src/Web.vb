@@ -1,0 +1,29 @@
+Imports System.Net
+
+Public Class Web
+
+    ''' <summary>
+    ''' Failures come back as text starting with "err: " instead of as exceptions, so callers must
+    ''' check that prefix.
+    ''' </summary>
+    Public Shared Function InviaPost(ByVal link As String, ByVal txtpost As String) As String
+
+        Dim wc As New WebClient
+        Dim bytes() As Byte
+        Dim byteString As String
+
+        wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded; charset=""utf-8""")
+        ' ASCII encoding turns any non-ASCII character into "?".
+        bytes = System.Text.Encoding.ASCII.GetBytes(txtpost)
+
+        Try
+            Dim reply As Byte() = wc.UploadData(link, "POST", bytes)
+            byteString = System.Text.Encoding.ASCII.GetString(reply)
+            Return byteString
+        Catch ex As Exception
+            Return "err: " + ex.Message
+        End Try
+
+    End Function
+
+End Class
