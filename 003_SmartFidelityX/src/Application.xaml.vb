@@ -175,8 +175,7 @@ Partial Public Class Application : Inherits System.Windows.Application
 
     Sub Utenti_Load(chi As String)
 
-        ' Each entry is {id, nome} for an active user, sorted by nome. Only Access and SQL Server
-        ' are read; for any other Db_Tip the list stays empty.
+        ' Each entry is {id, nome} for an active user, sorted by nome.
         Opz_Utenti.Clear()
 
 
@@ -218,6 +217,21 @@ Partial Public Class Application : Inherits System.Windows.Application
                 Loop
                 dr_sql.Close()
                 cn_sql.Close()
+
+            Case Database.DbTipoEnum.MySql
+                Dim cn_mys As MySqlConnection = Database.MySql.Apri_Connessione
+                Dim cmd_mys As New MySqlCommand("SELECT id, nome FROM db_utenti WHERE onoff = 1 " _
+                              & "ORDER BY nome ", cn_mys)
+                Dim dr_mys As MySqlDataReader = cmd_mys.ExecuteReader
+                Dim str_utenti() As String
+                Do While dr_mys.Read()
+
+                    str_utenti = {dr_mys("id"), dr_mys("nome")}
+                    Opz_Utenti.Add(str_utenti)
+
+                Loop
+                dr_mys.Close()
+                cn_mys.Close()
 
 
         End Select
@@ -320,7 +334,7 @@ Partial Public Class Application : Inherits System.Windows.Application
                                         My.Application.Lic_Cir = 0 + str_reg_ori(3)
                                     End If
 
-                                    My.Application.Lic_Opz = str_reg_ori(6)
+                                    My.Application.Lic_Opz = str_reg_ori(4)
 
                                     Dim str_reg_pin As String()
                                     ' Field 4 is a dash-separated flag list. "pin:1234-pro" sets

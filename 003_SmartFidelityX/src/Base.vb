@@ -832,11 +832,25 @@ Public Class Base
     Public Shared Sub Mov_Punti_Azzera()
         Dim query As String = "SELECT id,punti,nome,cognome,PuntiAmico FROM db_clienti ORDER BY id"
         Select Case My.Application.Db_Tip
-            Case Database.DbTipoEnum.Access
+            Case Database.DbTipoEnum.Access, Database.DbTipoEnum.MySql, Database.DbTipoEnum.SqlServer
                 Dim ogg_ole As OleDb.OleDbConnection = Database.Access.Apri_Connessione
-                Dim ogg_reader As OleDb.OleDbDataReader = New OleDb.OleDbCommand(query, ogg_ole).ExecuteReader
+                Dim ogg_mys As MySqlConnection = Database.MySql.Apri_Connessione
+                Dim ogg_sql As SqlConnection = Database.SqlServer.Apri_Connessione
+                ' Read in full first: MySQL and SQL Server run no insert while a reader is open.
+                Dim ogg_tab As New DataTable
+                Select Case My.Application.Db_Tip
+                    Case Database.DbTipoEnum.Access
+                        Dim ogg_da As New OleDb.OleDbDataAdapter(query, ogg_ole)
+                        ogg_da.Fill(ogg_tab)
+                    Case Database.DbTipoEnum.MySql
+                        Dim ogg_da As New MySqlDataAdapter(query, ogg_mys)
+                        ogg_da.Fill(ogg_tab)
+                    Case Database.DbTipoEnum.SqlServer
+                        Dim ogg_da As New SqlDataAdapter(query, ogg_sql)
+                        ogg_da.Fill(ogg_tab)
+                End Select
 
-                While ogg_reader.Read
+                For Each ogg_reader As DataRow In ogg_tab.Rows
                     If ogg_reader("punti") > 0 Then
 
                         Dim Mov As New MovementRecord
@@ -855,7 +869,7 @@ Public Class Base
                         Mov.OnOff = 1
                         Mov.SData = Format(Now, "yyyyMMdd")
 
-                        Mov.Rec_Add(Nothing, ogg_ole, Nothing)
+                        Mov.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
 
                     End If
 
@@ -876,21 +890,14 @@ Public Class Base
                         Mov.OnOff = 1
                         Mov.SData = Format(Now, "yyyyMMdd")
 
-                        Mov.Rec_Add(Nothing, ogg_ole, Nothing)
+                        Mov.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
 
                     End If
-                End While
-                ogg_reader.Close()
-                Database.Azioni.Rec_Update("UPDATE db_clienti SET punti=0", "", Nothing, ogg_ole, Nothing)
-                Database.Azioni.Rec_Update("UPDATE db_clienti SET PuntiAmico=0", "", Nothing, ogg_ole, Nothing)
+                Next
+                Database.Azioni.Rec_Update("UPDATE db_clienti SET punti=0", "", ogg_sql, ogg_ole, ogg_mys)
+                Database.Azioni.Rec_Update("UPDATE db_clienti SET PuntiAmico=0", "", ogg_sql, ogg_ole, ogg_mys)
                 If ogg_ole IsNot Nothing Then ogg_ole.Close()
-
-            Case Database.DbTipoEnum.MySql
-                Dim ogg_mys = Database.MySql.Apri_Connessione
                 If ogg_mys IsNot Nothing Then ogg_mys.Close()
-
-            Case Database.DbTipoEnum.SqlServer
-                Dim ogg_sql As SqlConnection = Database.SqlServer.Apri_Connessione
                 If ogg_sql IsNot Nothing Then ogg_sql.Close()
 
         End Select

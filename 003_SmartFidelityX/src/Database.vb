@@ -375,9 +375,9 @@ Public Class Database
             Try
                 Dim comm_check As New MySqlClient.MySqlCommand("SHOW TABLE STATUS FROM " & Db_Nam, ogg_mys)
                 Dim rdt_check As MySqlClient.MySqlDataReader = comm_check.ExecuteReader
-                If rdt_check.Read Then
+                Do While rdt_check.Read
                     ht_tabelle_db.Add(rdt_check("Name").ToString)
-                End If
+                Loop
                 rdt_check.Close()
             Catch ex As Exception
                 ' Error

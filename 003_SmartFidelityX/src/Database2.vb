@@ -12,7 +12,7 @@ Public Class Database2
     ''' <summary>
     ''' Base.Path is joined with no separator, so it must already end with one.
     ''' </summary>
-    Private percorso As String = Base.Path & "QuatarelStats.mdb"
+    Private percorso As String = Base.Path & "DindoStats.mdb"
     Public conn As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & percorso & ";"
 
     ''' <summary>

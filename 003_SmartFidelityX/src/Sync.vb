@@ -39,8 +39,7 @@ Public Class Sync
         'Carico record
         Select Case My.Application.Db_Tip
             Case Database.DbTipoEnum.SQLSERVER
-                ' Rows with a NULL sync_tx do not match = '' and are never sent. Only SQL Server
-                ' and Access are read, so for any other type the root goes out empty.
+                ' Rows with a NULL sync_tx do not match = '' and are never sent.
                 Dim dr_sqlserver As System.Data.SqlClient.SqlDataReader = New System.Data.SqlClient.SqlCommand("SELECT * FROM db_mov WHERE sync_tx = '' ORDER BY id", cns_sqlserver).ExecuteReader
                 Do While dr_sqlserver.Read()
                     With writer
@@ -89,6 +88,29 @@ Public Class Sync
                     End With
                 Loop
                 dr_access.Close()
+            Case Database.DbTipoEnum.MySql
+                Dim dr_mysql As MySqlDataReader = New MySqlCommand("SELECT * FROM db_mov WHERE sync_tx = '' ORDER BY id", cns_mysql).ExecuteReader
+                Do While dr_mysql.Read()
+                    With writer
+                        .WriteStartElement("record")
+                        .WriteElementString("sof", My.Application.SoftwareId)
+                        .WriteElementString("ese", My.Application.Lic_EseId)
+                        .WriteElementString("cir", My.Application.Lic_Cir)
+                        .WriteElementString("lic", My.Application.Lic_Id)
+                        .WriteElementString("rec_id", dr_mysql("id"))
+                        .WriteElementString("tipo", dr_mysql("tipo"))
+                        .WriteElementString("dataora", dr_mysql("dataora"))
+                        .WriteElementString("card_id", dr_mysql("card_id"))
+                        .WriteElementString("cliente_id", dr_mysql("cliente_id"))
+                        .WriteElementString("utente_id", dr_mysql("utente_id"))
+                        .WriteElementString("punti", dr_mysql("punti"))
+                        .WriteElementString("credito", dr_mysql("credito"))
+                        .WriteElementString("descrizione", dr_mysql("descrizione"))
+                        .WriteElementString("onoff", dr_mysql("onoff"))
+                        .WriteEndElement()
+                    End With
+                Loop
+                dr_mysql.Close()
         End Select
 
         With writer
@@ -218,6 +240,27 @@ Public Class Sync
                     End With
                 Loop
                 dr_access.Close()
+            Case Database.DbTipoEnum.MySql
+                Dim dr_mysql As MySqlDataReader = New MySqlCommand("SELECT * FROM db_clienti WHERE sync_tx = '' ORDER BY id", cns_mysql).ExecuteReader
+                Do While dr_mysql.Read()
+                    With writer
+                        .WriteStartElement("record")
+                        .WriteElementString("sof", My.Application.SoftwareId)
+                        .WriteElementString("ese", My.Application.Lic_EseId)
+                        .WriteElementString("cir", My.Application.Lic_Cir)
+                        .WriteElementString("lic", My.Application.Lic_Id)
+                        .WriteElementString("rec_id", dr_mysql("id"))
+                        .WriteElementString("punti", dr_mysql("punti"))
+                        .WriteElementString("credito", dr_mysql("credito"))
+                        .WriteElementString("scadenza", dr_mysql("scadenza"))
+                        .WriteElementString("data_reg", dr_mysql("data_reg"))
+                        .WriteElementString("data_mov", dr_mysql("data_mov"))
+                        .WriteElementString("data_can", dr_mysql("data_can"))
+                        .WriteElementString("onoff", dr_mysql("onoff"))
+                        .WriteEndElement()
+                    End With
+                Loop
+                dr_mysql.Close()
         End Select
 
         With writer

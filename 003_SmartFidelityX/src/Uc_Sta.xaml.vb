@@ -105,14 +105,14 @@ Partial Public Class Uc_Sta
         ' dataora is compared as text. For a day D, "D000000" to "D999999" covers every six-digit
         ' time suffix, so the whole calendar day matches without date functions that differ
         ' between Access, SQL Server and MySQL.
-        condizione = "(SELECT DISTINCT cliente_id FROM db_mov WHERE dataora>='" & Format(data_inizio, "yyyyMMdd") & "000000' AND dataora<='" & Format(data_inizio, "yyyyMMdd") & "999999')"
+        condizione = "(SELECT DISTINCT cliente_id FROM db_mov WHERE dataora>='" & Format(data_inizio, "yyyyMMdd") & "000000' AND dataora<='" & Format(data_inizio, "yyyyMMdd") & "999999') AS t"
         ' The distinct-client subquery is passed where other calls pass a table name, so the count
         ' is of clients with at least one movement that day, not of movements.
         L_Cli_QtaAtOg.Content = Val(Database.Azioni.Rec_Num(condizione, "", sql_conS, sql_conA, sql_conM))
 
         'ATTIVI IERI
         data_inizio = DateAdd("d", -1, Now)
-        condizione = "(SELECT DISTINCT cliente_id FROM db_mov WHERE dataora>='" & Format(data_inizio, "yyyyMMdd") & "000000' AND dataora<='" & Format(data_inizio, "yyyyMMdd") & "999999')"
+        condizione = "(SELECT DISTINCT cliente_id FROM db_mov WHERE dataora>='" & Format(data_inizio, "yyyyMMdd") & "000000' AND dataora<='" & Format(data_inizio, "yyyyMMdd") & "999999') AS t"
         L_Cli_QtaAtIe.Content = Val(Database.Azioni.Rec_Num(condizione, "", sql_conS, sql_conA, sql_conM))
 
         'NUOVI OGGI

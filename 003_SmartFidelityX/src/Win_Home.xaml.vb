@@ -877,7 +877,7 @@ Public Class HomeWindow
             pan.Height = Double.NaN
             pan.Visibility = System.Windows.Visibility.Visible
         Else
-            btn.Style = FindResource("BtnMenuSel")
+            btn.Style = FindResource("BtnMenu")
             pan.Visibility = System.Windows.Visibility.Hidden
         End If
     End Sub
@@ -1186,8 +1186,8 @@ Public Class HomeWindow
             If Not ogg_sql Is Nothing Then ogg_sql.Close()
             If Not ogg_ole Is Nothing Then ogg_ole.Close()
             If Not ogg_mys Is Nothing Then ogg_mys.Close()
-            ' An Id of -1 from the client lookup means no client has this code.
-            If trov = -1 Then
+            ' An Id of 0 from the client lookup means no client has this code.
+            If trov = 0 Then
                 If MessageBox.Show("Carta Errata, volete formattarla?", "Errore Carta", MessageBoxButton.YesNo, MessageBoxImage.Error) = Windows.MessageBoxResult.Yes Then
                     If My.Application.SmartCard_Pin(True) = True Then
                         System.Threading.Thread.Sleep(100)

@@ -138,10 +138,32 @@ Partial Public Class MailingListWindow
 
             Case DbTipoEnum.MySql
                 Dim MySqlConnect As MySqlConnection = SmartFidelityX.Database.MySql.Apri_Connessione
+                Dim MySqlRead As MySqlDataReader = New MySqlCommand(strSql, MySqlConnect).ExecuteReader
+                While MySqlRead.Read
+                    Co_Gru.Items.Add(MySqlRead("ragsociale"))
+                End While
+                MySqlRead.Close()
+                strSql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
+                MySqlRead = New MySqlCommand(strSql, MySqlConnect).ExecuteReader
+                While MySqlRead.Read
+                    Co_Res.Items.Add(MySqlRead("citta"))
+                End While
+                MySqlRead.Close()
                 If Not MySqlConnect Is Nothing Then MySqlConnect.Close()
 
             Case DbTipoEnum.MsSql
                 Dim SqlConnect As SqlConnection = SmartFidelityX.Database.SqlServer.Apri_Connessione
+                Dim SqlRead As SqlDataReader = New SqlCommand(strSql, SqlConnect).ExecuteReader
+                While SqlRead.Read
+                    Co_Gru.Items.Add(SqlRead("ragsociale"))
+                End While
+                SqlRead.Close()
+                strSql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
+                SqlRead = New SqlCommand(strSql, SqlConnect).ExecuteReader
+                While SqlRead.Read
+                    Co_Res.Items.Add(SqlRead("citta"))
+                End While
+                SqlRead.Close()
                 If Not SqlConnect Is Nothing Then SqlConnect.Close()
         End Select
 
@@ -640,8 +662,18 @@ Partial Public Class MailingListWindow
                 End While
 
             Case DbTipoEnum.MsSql
+                Dim SqlRead As SqlDataReader = New SqlCommand(strSql, SqlConnect).ExecuteReader
+                While SqlRead.Read
+                    If Me.RecId = 0 Then Attivo = True Else If InStr(Elenco_Id, "-" & SqlRead("id") & "-") <> 0 Then Attivo = True Else Attivo = False
+                    tab_Cli.Rows.Add(SqlRead("id"), Attivo, SqlRead("cognome"), SqlRead("nome"))
+                End While
 
             Case DbTipoEnum.MySql
+                Dim MySqlRead As MySqlDataReader = New MySqlCommand(strSql, MySqlConnect).ExecuteReader
+                While MySqlRead.Read
+                    If Me.RecId = 0 Then Attivo = True Else If InStr(Elenco_Id, "-" & MySqlRead("id") & "-") <> 0 Then Attivo = True Else Attivo = False
+                    tab_Cli.Rows.Add(MySqlRead("id"), Attivo, MySqlRead("cognome"), MySqlRead("nome"))
+                End While
 
         End Select
         ' The ListView checkboxes bind to the "attivo" column, so the user's ticks land in this

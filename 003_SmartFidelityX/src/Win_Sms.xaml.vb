@@ -91,8 +91,6 @@ Partial Public Class SmsWindow
         Co_Res.Items.Clear()
         Co_Res.Items.Add("Tutte le Città")
         Dim Sql As String = "SELECT ragsociale FROM db_associazioni ORDER BY ragsociale"
-        ' Only the Access branch (Db_Tip 1) fills the association and city lists. For types 2 and
-        ' 4, both lists keep just their "all" entry.
         Select Case My.Application.Db_Tip
             Case 1
                 Dim Cn As OleDbConnection = Database.Access.Apri_Connessione
@@ -113,10 +111,32 @@ Partial Public Class SmsWindow
 
             Case 4
                 Dim Cn As MySqlConnection = Database.MySql.Apri_Connessione
+                Dim Rs As MySqlDataReader = New MySqlCommand(Sql, Cn).ExecuteReader
+                While Rs.Read
+                    GroupCombo.Items.Add(Rs("ragsociale"))
+                End While
+                Rs.Close()
+                Sql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
+                Rs = New MySqlCommand(Sql, Cn).ExecuteReader
+                While Rs.Read
+                    Co_Res.Items.Add(Rs("citta"))
+                End While
+                Rs.Close()
                 If Cn IsNot Nothing Then Cn.Close()
 
             Case 2
                 Dim Cn As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
+                Dim Rs As SqlClient.SqlDataReader = New SqlClient.SqlCommand(Sql, Cn).ExecuteReader
+                While Rs.Read
+                    GroupCombo.Items.Add(Rs("ragsociale"))
+                End While
+                Rs.Close()
+                Sql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
+                Rs = New SqlClient.SqlCommand(Sql, Cn).ExecuteReader
+                While Rs.Read
+                    Co_Res.Items.Add(Rs("citta"))
+                End While
+                Rs.Close()
                 If Cn IsNot Nothing Then Cn.Close()
         End Select
         GroupCombo.SelectedIndex = 0
@@ -539,12 +559,20 @@ Partial Public Class SmsWindow
                     ' does not match inside 45. A new record (RecId = 0) starts with every
                     ' recipient checked.
                     If RecId = 0 Then Att = True Else If InStr(Elenco_Id, "-" & Rs("id") & "-") <> 0 Then Att = True Else Att = False
-                    Tb_Azienda.Rows.Add(Rs("id"), Att, Rs("nome"), Rs("cognome"))
+                    Tb_Azienda.Rows.Add(Rs("id"), Att, Rs("cognome"), Rs("nome"))
                 End While
             Case 2
-
+                Dim Rs As SqlClient.SqlDataReader = New SqlClient.SqlCommand(Sql, Cn_Sql).ExecuteReader
+                While Rs.Read
+                    If RecId = 0 Then Att = True Else If InStr(Elenco_Id, "-" & Rs("id") & "-") <> 0 Then Att = True Else Att = False
+                    Tb_Azienda.Rows.Add(Rs("id"), Att, Rs("cognome"), Rs("nome"))
+                End While
             Case 4
-
+                Dim Rs As MySqlDataReader = New MySqlCommand(Sql, Cn_My).ExecuteReader
+                While Rs.Read
+                    If RecId = 0 Then Att = True Else If InStr(Elenco_Id, "-" & Rs("id") & "-") <> 0 Then Att = True Else Att = False
+                    Tb_Azienda.Rows.Add(Rs("id"), Att, Rs("cognome"), Rs("nome"))
+                End While
         End Select
         ' The ListView binds its ItemsSource to its own DataContext, so setting the table here
         ' fills the list.

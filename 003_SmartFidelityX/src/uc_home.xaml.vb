@@ -319,7 +319,7 @@ Partial Public Class Uc_Home
     ''' </summary>
     Public Sub Archivio_Mov()
 
-        Base.Archivio("SELECT TOP 10 * FROM db_mov WHERE cliente_id = " & Rec_Id & " ORDER BY dataora DESC", 0, Liv_Mov)
+        Base.Archivio("SELECT * FROM db_mov WHERE cliente_id = " & Rec_Id & " ORDER BY dataora DESC", 10, Liv_Mov)
 
     End Sub
 
@@ -1305,9 +1305,11 @@ Partial Public Class Uc_Home
         Dim new_allarme As Boolean = True
 
         Select Case My.Application.Db_Tip
-            Case Database.DbTipoEnum.access
+            Case Database.DbTipoEnum.access, Database.DbTipoEnum.mysql, Database.DbTipoEnum.sqlserver
 
                 Dim conn_acc As OleDbConnection = Database.Access.Apri_Connessione()
+                Dim conn_my As MySqlConnection = Database.MySql.Apri_Connessione()
+                Dim conn_sql As SqlConnection = Database.SqlServer.Apri_Connessione()
 
                 For rit As Integer = 0 To PuntiCredito_Limit
 
@@ -1329,8 +1331,15 @@ Partial Public Class Uc_Home
 
                     System.Diagnostics.Debug.WriteLine(c)
 
-                    Dim comando As New OleDbCommand(c, conn_acc)
-                    Dim rs As OleDbDataReader = comando.ExecuteReader
+                    Dim rs As IDataReader
+                    Select Case My.Application.Db_Tip
+                        Case Database.DbTipoEnum.access
+                            rs = New OleDbCommand(c, conn_acc).ExecuteReader
+                        Case Database.DbTipoEnum.mysql
+                            rs = New MySqlCommand(c, conn_my).ExecuteReader
+                        Case Else
+                            rs = New SqlCommand(c, conn_sql).ExecuteReader
+                    End Select
 
                     Do While rs.Read
                         al_id = rs.Item("id")
@@ -1345,16 +1354,7 @@ Partial Public Class Uc_Home
 
                     If al_id > 0 Then 'Sono dentro ad una regola
 
-                        c = "SELECT id FROM db_allarmi_log WHERE allarme=" & al_id & " AND cliente=" & cliente.Id
-
-                        Dim comando2 As New OleDbCommand(c, conn_acc)
-                        Dim rs2 As OleDbDataReader = comando2.ExecuteReader
-
-                        Do While rs2.Read
-                            new_allarme = False
-                        Loop
-
-                        rs2.Close()
+                        If Base.Db_RecId("db_allarmi_log", "allarme=" & al_id & " AND cliente=" & cliente.Id, conn_sql, conn_acc, conn_my) > 0 Then new_allarme = False
 
                         'Devo inviarlo ??
 
@@ -1382,7 +1382,7 @@ Partial Public Class Uc_Home
                             allarme_log.Cliente = Scheda().Id
                             allarme_log.DataInvio = Format(Now(), "yyyyMMddHHmmss")
                             allarme_log.OnOff = 0
-                            allarme_log.Rec_Add(Nothing, conn_acc, Nothing)
+                            allarme_log.Rec_Add(conn_sql, conn_acc, conn_my)
 
                             Select Case al_tipoinvio
 
@@ -1405,7 +1405,7 @@ Partial Public Class Uc_Home
                                         eml.TipoInvio = 1
                                         eml.Send_DataOra = Format(Now(), "yyyyMMddHHmmss")
                                         eml.Send_Ip = ""
-                                        eml.Rec_Add(Nothing, conn_acc, Nothing)
+                                        eml.Rec_Add(conn_sql, conn_acc, conn_my)
 
                                         Base.Send_Mail(corpoMail, cliente, My.Application.Opz_Info(0))
 
@@ -1422,7 +1422,7 @@ Partial Public Class Uc_Home
                                         sms.OnOff = 1
                                         sms.Invio_data = Format(Now(), "yyyyMMddHHmmss")
                                         sms.Gruppi = Scheda().Id
-                                        sms.Rec_Add(Nothing, conn_acc, Nothing)
+                                        sms.Rec_Add(conn_sql, conn_acc, conn_my)
 
                                         ' Lic_Sms counts the remaining SMS credits in memory. Once
                                         ' it reaches 0 the SMS row is still stored, but no message
@@ -1453,7 +1453,7 @@ Partial Public Class Uc_Home
                                         eml.TipoInvio = 1
                                         eml.Send_DataOra = Format(Now(), "yyyyMMddHHmmss")
                                         eml.Send_Ip = ""
-                                        eml.Rec_Add(Nothing, conn_acc, Nothing)
+                                        eml.Rec_Add(conn_sql, conn_acc, conn_my)
 
                                         Base.Send_Mail(corpoMail, cliente, My.Application.Opz_Info(0))
 
@@ -1471,7 +1471,7 @@ Partial Public Class Uc_Home
                                         sms.OnOff = 1
                                         sms.Invio_data = Format(Now(), "yyyyMMddHHmmss")
                                         sms.Gruppi = Scheda().Id
-                                        sms.Rec_Add(Nothing, conn_acc, Nothing)
+                                        sms.Rec_Add(conn_sql, conn_acc, conn_my)
 
                                         If My.Application.Lic_Sms > 0 Then
                                             Base.Send_Sms(corpoSMS, cliente.Tel3)
@@ -1490,37 +1490,7 @@ Partial Public Class Uc_Home
                 Next
 
                 If conn_acc Is Nothing = False Then conn_acc.Close()
-
-            Case Database.DbTipoEnum.mysql
-
-                Dim conn_my As MySqlConnection = Database.MySql.Apri_Connessione()
-                Dim comando As New MySqlCommand(c, conn_my)
-                Dim rs As MySqlDataReader = comando.ExecuteReader
-
-                Do While rs.Read
-                    al_id = rs.Item("id")
-                    al_mail_sms = rs.Item("testo").ToString.Split(Chr(9))
-                    al_tipoinvio = rs.Item("Tipo_Invio")
-                Loop
-
-                rs.Close()
-
                 If conn_my Is Nothing = False Then conn_my.Close()
-
-            Case Database.DbTipoEnum.sqlserver
-
-                Dim conn_sql As SqlConnection = Database.SqlServer.Apri_Connessione()
-                Dim comando As New SqlCommand(c, conn_sql)
-                Dim rs As SqlDataReader = comando.ExecuteReader
-
-                Do While rs.Read
-                    al_id = rs.Item("id")
-                    al_mail_sms = rs.Item("testo").ToString.Split(Chr(9))
-                    al_tipoinvio = rs.Item("Tipo_Invio")
-                Loop
-
-                rs.Close()
-
                 If conn_sql Is Nothing = False Then conn_sql.Close()
 
         End Select

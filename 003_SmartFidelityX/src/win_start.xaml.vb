@@ -227,7 +227,7 @@ Public Class StartWindow
                     My.Application.Db_Tip = DbTipoEnum.None
                 End If
             Case DbTipoEnum.MySql
-                If Database.MySql.Test_Database(My.Application.Db_Tip, My.Application.Db_Srv, My.Application.Db_Nam, My.Application.Db_Usr, My.Application.Db_Pwd, Elenco_Nomi(), Elenco_Campi(), Elenco_Versioni()) = False Then
+                If Database.MySql.Test_Database(My.Application.Db_Tip, My.Application.Db_Srv, My.Application.Db_Nam, My.Application.Db_Usr, My.Application.Db_Pwd, Elenco_Nomi(), Elenco_Campi(), Elenco_Versioni()) = True Then
                     Step_2.Background = New SolidColorBrush(Color.FromArgb(200, 255, 255, 255))
                 Else
                     wiz = True
@@ -485,7 +485,8 @@ Public Class StartWindow
             My.Application.Ini_Save()
             Me.Visibility = Windows.Visibility.Visible
             wiz = False
-            nstep = 2
+            ' Back to step 0, so that the licence and trial days set by the wizard are checked too.
+            nstep = 0
             timer.IsEnabled = True
         Else
             MessageBox.Show("Non è stata conclusa la fase di configurazione. Il programma sarà chiuso", "Wizard Interrotto", MessageBoxButton.OK, MessageBoxImage.Error)

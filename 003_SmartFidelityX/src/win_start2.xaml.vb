@@ -397,7 +397,7 @@ Public Class Win_Start2
                     My.Application.Db_Tip = Database.DbTipoEnum.None
                 End If
             Case Database.DbTipoEnum.MySql ' My Sql
-                If Database.MySql.Test_Database(My.Application.Db_Tip, My.Application.Db_Srv, My.Application.Db_Nam, My.Application.Db_Usr, My.Application.Db_Pwd, Database.Elenco_Nomi, Database.Elenco_Campi, Database.Elenco_Versioni) = 0 Then
+                If Database.MySql.Test_Database(My.Application.Db_Tip, My.Application.Db_Srv, My.Application.Db_Nam, My.Application.Db_Usr, My.Application.Db_Pwd, Database.Elenco_Nomi, Database.Elenco_Campi, Database.Elenco_Versioni) = True Then
                 Else
                     wiz = True
                     My.Application.Db_Tip = Database.DbTipoEnum.None
@@ -484,6 +484,9 @@ Public Class Win_Start2
                 If s(0) > "" Then
                     If Not s(0) = My.Application.SoftwareVer Then
                         If (MessageBox.Show("E' disponibile una nuova versione del programma. Volete Effettuare l'aggiornamento?", "Nuova Versione", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes) Then
+                            Make_Console()
+                            Make_Download(New Object() {Nothing, s(1)})
+                            Me.Close()
                             Exit Sub
                         End If
                     End If
@@ -641,7 +644,8 @@ Public Class Win_Start2
             '-----
             Me.Visibility = Windows.Visibility.Visible
             wiz = False
-            nstep = 2
+            ' Back to step 0, so that the licence and trial days set by the wizard are checked too.
+            nstep = 0
             timer.IsEnabled = True
         Else
             MessageBox.Show("Non è stata conclusa la fase di configurazione. Il programma sarà chiuso", "Wizard Interrotto", MessageBoxButton.OK, MessageBoxImage.Error)
