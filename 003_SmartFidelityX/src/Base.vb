@@ -732,8 +732,9 @@ Public Class Base
         Mov.Dataora = Format(Now, "yyyyMMddHHmmss")
         Mov.Card_Id = 0
         Mov.Card_Tx = ""
-        Mov.Cliente_Id = Cli.Id
+        Mov.Cliente_Id = 0
         Mov.Cliente_Tx = Cli.RagSociale
+        Mov.Associato = Cli.Id
         Mov.Utente_Id = My.Application.Login_Id
         Mov.Punti = 0
         Mov.Credito = credito

@@ -221,16 +221,16 @@ Public Class db_associazioni
     Public RagSociale As String
     Public Cognome As String
     Public Nome As String
-    Public TaxCode As String
+    Public Cf As String
     Public Indirizzo As String
     Public Civico As String
     Public Cap As String
     Public Citta As String
     Public Prov As String
     Public Nazione As String
-    Public Phone1 As String
-    Public Phone2 As String
-    Public Phone3 As String
+    Public Tel1 As String
+    Public Tel2 As String
+    Public Tel3 As String
     Public Mail As String
     Public Pubblicita As Integer
     Public Punti As Double
@@ -360,7 +360,7 @@ Public Class db_campagna
     Public Giorno As String
     Public OnOff As Integer
     Public Nome As String
-    Public Options As String
+    Public Opzioni As String
     'DB
     Shared Function Tabella_Campi() As ArrayList
         Tabella_Campi = New ArrayList

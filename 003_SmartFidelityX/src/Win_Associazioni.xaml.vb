@@ -186,7 +186,7 @@ Leggi_Ancora:
             Me.T_Rag.Text = ogg.RagSociale
             Me.T_Cog.Text = ogg.Cognome
             Me.T_Nom.Text = ogg.Nome
-            Me.T_CFi.Text = ogg.TaxCode
+            Me.T_CFi.Text = ogg.Cf
             '
             Me.T_Ind.Text = ogg.Indirizzo
             Me.T_Civ.Text = ogg.Civico
@@ -194,9 +194,9 @@ Leggi_Ancora:
             Me.T_Cit.Text = ogg.Citta
             Me.T_Pro.Text = ogg.Prov
             Me.T_Naz.Text = ogg.Nazione
-            Me.T_Tel.Text = ogg.Phone1
-            Me.T_Fax.Text = ogg.Phone2
-            Me.T_Cel.Text = ogg.Phone3
+            Me.T_Tel.Text = ogg.Tel1
+            Me.T_Fax.Text = ogg.Tel2
+            Me.T_Cel.Text = ogg.Tel3
             Me.T_Mai.Text = ogg.Mail
             ' The stored Pubblicita value is the Co_Pub index: 0 No, 1 Solo Mailing, 2 Solo Sms, 3
             ' Mailing e Sms. Reordering the items in Load_List would change what stored values
@@ -439,7 +439,7 @@ Leggi_Ancora:
         ogg.RagSociale = Me.T_Rag.Text
         ogg.Cognome = Me.T_Cog.Text
         ogg.Nome = Me.T_Nom.Text
-        ogg.TaxCode = Me.T_CFi.Text
+        ogg.Cf = Me.T_CFi.Text
         '
         ogg.Indirizzo = Me.T_Ind.Text
         ogg.Civico = Me.T_Civ.Text
@@ -447,9 +447,9 @@ Leggi_Ancora:
         ogg.Citta = Me.T_Cit.Text
         ogg.Prov = Me.T_Pro.Text
         ogg.Nazione = Me.T_Naz.Text
-        ogg.Phone1 = Me.T_Tel.Text
-        ogg.Phone2 = Me.T_Fax.Text
-        ogg.Phone3 = Me.T_Cel.Text
+        ogg.Tel1 = Me.T_Tel.Text
+        ogg.Tel2 = Me.T_Fax.Text
+        ogg.Tel3 = Me.T_Cel.Text
         ogg.Mail = Me.T_Mai.Text
         '
         ogg.Convenzioni = gruppo

@@ -158,7 +158,7 @@ Public Class Win_Campagna
         C_Dom_M1.SelectedIndex = 0
         C_Dom_M2.SelectedIndex = 0
 
-        ' SelectedIndex is saved as Options: 0 resets the points, 1 keeps them. Reordering these
+        ' SelectedIndex is saved as Opzioni: 0 resets the points, 1 keeps them. Reordering these
         ' items changes the meaning of stored records.
         C_Opz1.Items.Clear()
         C_Opz1.Items.Add("Azzera i Punti")
@@ -313,7 +313,7 @@ Public Class Win_Campagna
         kn.DataOraI = Format(DtOra1, "yyyyMMdd")
         kn.DataOraF = Format(DtOra2, "yyyyMMdd")
         kn.Giorno = Sql.ToString
-        kn.Options = C_Opz1.SelectedIndex
+        kn.Opzioni = C_Opz1.SelectedIndex
         ' Val turns empty or non-numeric text into 0 and reads only the leading number, so "12abc"
         ' gives 12.
         kn.Punti = Val(T_Pun1.Text.ToString)
@@ -364,7 +364,7 @@ Public Class Win_Campagna
             Data1.Text = Mid(kn.DataOraI, 7, 2) & "/" & Mid(kn.DataOraI, 5, 2) & "/" & Mid(kn.DataOraI, 1, 4)
             Data2.Text = Mid(kn.DataOraF, 7, 2) & "/" & Mid(kn.DataOraF, 5, 2) & "/" & Mid(kn.DataOraF, 1, 4)
 
-            C_Opz1.SelectedIndex = kn.Options
+            C_Opz1.SelectedIndex = kn.Opzioni
             T_Pun1.Text = kn.Punti
             T_Sco1.Text = kn.Sconto
             T_Spe1.Text = kn.SpesaMinima
