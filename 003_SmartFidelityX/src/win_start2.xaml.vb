@@ -252,13 +252,6 @@ Public Class Win_Start2
         Else
             L_Ver.Content = "versione " & My.Application.SoftwareVer
             '---
-            If Not Base.processo_exist("Send_Sms.exe") Then
-                If Base.processi_estrai("Send_Sms.exe") = True Then
-                    If Base.processi_avvia("Send_Sms.exe") Then
-                    End If
-                End If
-            End If
-            '---
             If Not System.IO.File.Exists(Base.Path & "smithhtmleditor.config.xml") Then
                 Base.processi_estrai("smithhtmleditor.config.xml")
             End If
@@ -340,6 +333,7 @@ Public Class Win_Start2
 
     Private Sub Make_Step0()
         My.Application.Ini_Load()
+        If My.Application.Lic_Cod = "" Then My.Application.Lic_Cod = "demo"
         Dim day_used As Integer = 0
         '-----
         If My.Application.Lic_Cod > "" Then
@@ -472,6 +466,15 @@ Public Class Win_Start2
     End Sub
 
     Private Sub Make_Step4()
+        ' The settings are read and the database tested: the licensed program starts Send_Sms.exe.
+        If My.Application.Lic_Cod <> "demo" Then
+            If Not Base.processo_exist("Send_Sms.exe") Then
+                If Base.processi_estrai("Send_Sms.exe") = True Then
+                    If Base.processi_avvia("Send_Sms.exe") Then
+                    End If
+                End If
+            End If
+        End If
         nstep = 5
         timer.IsEnabled = True
     End Sub
