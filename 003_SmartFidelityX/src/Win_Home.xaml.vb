@@ -68,14 +68,19 @@ Public Class HomeWindow
     End Sub
 
     Private Sub Win_Home_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
-        ' With Sc_Ok False, any later smart-card tick returns at once. The 500 ms pause equals the
-        ' smart-card timer interval.
+        ' The smart-card and backup timers are stopped, because Sc_Ok turns True again at the next
+        ' login (see Logout). The 500 ms pause equals the smart-card timer interval.
         My.Application.Sc_Ok = False
+        If Not timer Is Nothing Then timer.Stop()
+        If Not timer_azioni Is Nothing Then timer_azioni.Stop()
         System.Threading.Thread.Sleep(500)
         Finestre_Save(Me, Name)
         If Not Uc_Cli Is Nothing Then Uc_Cli.Chiudi()
         If Not Uc_Rep Is Nothing Then Uc_Rep.Chiudi()
         If Not Uc_Usr Is Nothing Then Uc_Usr.Chiudi()
+        If Not Uc_Mai Is Nothing Then Uc_Mai.Chiudi()
+        If Not Uc_Ass Is Nothing Then Uc_Ass.Chiudi()
+        My.Application.Ini_Save()
         ' start must be set before this window closes. If it is visible (see Logout), it is left
         ' open.
         If start.Visibility <> System.Windows.Visibility.Visible Then start.Close()
@@ -367,23 +372,25 @@ Public Class HomeWindow
                                 rs.Close()
                                 If okgo Then
                                     Dim cmd_c As String = "SELECT id,nome,cognome,tel3,mail,pubblicita FROM db_clienti WHERE pubblicita>0"
-                                    rs = New SqlClient.SqlCommand(cmd_c, ogg_sql).ExecuteReader
-                                    Do While rs.Read = True
-                                        Select Case rs("pubblicita")
+                                    Dim ogg_tab As New DataTable
+                                    Dim ogg_da As New SqlClient.SqlDataAdapter(cmd_c, ogg_sql)
+                                    ogg_da.Fill(ogg_tab)
+                                    For Each ogg_reader As DataRow In ogg_tab.Rows
+                                        Select Case ogg_reader("pubblicita")
                                             Case 1
                                                 If tips = Application.ALLARMI_TIPO.mail Or tips = Application.ALLARMI_TIPO.all Then
-                                                    Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 4)
+                                                    Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 4)
                                                 End If
                                             Case 2
                                                 If tips = Application.ALLARMI_TIPO.sms Or tips = Application.ALLARMI_TIPO.all Then
-                                                    Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 4)
+                                                    Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 4)
                                                 End If
                                             Case 3
                                                 If tips = Application.ALLARMI_TIPO.all Then
-                                                    Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 4)
+                                                    Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 4)
                                                 End If
                                         End Select
-                                    Loop
+                                    Next
                                 End If
                             End If
                             If Not IsNothing(ogg_sql) Then ogg_sql.Close()
@@ -419,23 +426,25 @@ Public Class HomeWindow
                                 rs.Close()
                                 If okgo Then
                                     Dim cmd_c As String = "SELECT id,nome,cognome,tel3,mail,pubblicita FROM db_clienti WHERE pubblicita>0"
-                                    rs = New MySqlCommand(cmd_c, ogg_mys).ExecuteReader
-                                    Do While rs.Read = True
-                                        Select Case rs("pubblicita")
+                                    Dim ogg_tab As New DataTable
+                                    Dim ogg_da As New MySqlDataAdapter(cmd_c, ogg_mys)
+                                    ogg_da.Fill(ogg_tab)
+                                    For Each ogg_reader As DataRow In ogg_tab.Rows
+                                        Select Case ogg_reader("pubblicita")
                                             Case 1
                                                 If tips = Application.ALLARMI_TIPO.mail Or tips = Application.ALLARMI_TIPO.all Then
-                                                    Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 4)
+                                                    Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 4)
                                                 End If
                                             Case 2
                                                 If tips = Application.ALLARMI_TIPO.sms Or tips = Application.ALLARMI_TIPO.all Then
-                                                    Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 4)
+                                                    Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 4)
                                                 End If
                                             Case 3
                                                 If tips = Application.ALLARMI_TIPO.all Then
-                                                    Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 4)
+                                                    Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 4)
                                                 End If
                                         End Select
-                                    Loop
+                                    Next
                                 End If
                             End If
                             If Not IsNothing(ogg_mys) Then ogg_mys.Close()
@@ -497,7 +506,7 @@ Public Class HomeWindow
                     mm.TipoInvio = 1
                     mm.Send_DataOra = Format(Now, "yyyyMMddHHmmss")
                     mm.Send_Ip = ""
-                    mm.Rec_Add(Nothing, ogg_ole, Nothing)
+                    mm.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
                     Send_Mail(testo_m, c, My.Application.Opz_Info(0))
                 End If
                 'SMS
@@ -512,7 +521,7 @@ Public Class HomeWindow
                     sms.OnOff = 1
                     sms.Invio_data = Format(Now, "yyyyMMddHHmmss")
                     sms.Gruppi = c.Id
-                    sms.Rec_Add(Nothing, ogg_ole, Nothing)
+                    sms.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
                     Send_Sms(testo_c, c.Tel3)
                 End If
             Case Application.ALLARMI_TIPO.mail
@@ -531,7 +540,7 @@ Public Class HomeWindow
                     mm.TipoInvio = 1
                     mm.Send_DataOra = Format(Now, "yyyyMMddHHmmss")
                     mm.Send_Ip = ""
-                    mm.Rec_Add(Nothing, ogg_ole, Nothing)
+                    mm.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
                     Send_Mail(testo_m, c, My.Application.Opz_Info(0))
                 End If
             Case Application.ALLARMI_TIPO.sms
@@ -546,7 +555,7 @@ Public Class HomeWindow
                     sms.OnOff = 1
                     sms.Invio_data = Format(Now, "yyyyMMddHHmmss")
                     sms.Gruppi = c.Id
-                    sms.Rec_Add(Nothing, ogg_ole, Nothing)
+                    sms.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
                     Send_Sms(testo_c, c.Tel3)
                 End If
         End Select
@@ -618,7 +627,7 @@ Public Class HomeWindow
                             End Select
 
 
-                            If clienteok_mail Or clienteok_sms Then
+                            If (clienteok_mail Or clienteok_sms) And rs("data_mov") > "" Then
                                 ' data_mov is taken as yyyyMMdd and rebuilt as day/month/year
                                 ' text. The implicit conversion to Date uses the current culture,
                                 ' so it matches only where that culture puts the day first.
@@ -665,7 +674,7 @@ Public Class HomeWindow
                                 If allid > 0 Then
                                     okgo = True
                                     'DEVO CONTROLLARE SE HO GIA FATTO PARTIRE IL COMANDO OGGI
-                                    cmdtext = "SELECT id FROM db_allarmi_log WHERE allarme=" & allid & " AND cliente=" & rs("id") & "AND Onoff=0"
+                                    cmdtext = "SELECT id FROM db_allarmi_log WHERE allarme=" & allid & " AND cliente=" & rs("id") & " AND Onoff=0"
                                     Dim rs_2 As OleDb.OleDbDataReader = New OleDb.OleDbCommand(cmdtext, ogg_ole).ExecuteReader
                                     Do While rs_2.Read = True
                                         okgo = False
@@ -731,23 +740,25 @@ Public Class HomeWindow
                         rs.Close()
                         If okgo Then
                             Dim cmd_c As String = "SELECT id,nome,cognome,tel3,mail,pubblicita FROM db_clienti WHERE pubblicita>0"
-                            rs = New SqlClient.SqlCommand(cmd_c, ogg_sql).ExecuteReader
-                            Do While rs.Read = True
-                                Select Case rs("pubblicita")
+                            Dim ogg_tab As New DataTable
+                            Dim ogg_da As New SqlClient.SqlDataAdapter(cmd_c, ogg_sql)
+                            ogg_da.Fill(ogg_tab)
+                            For Each ogg_reader As DataRow In ogg_tab.Rows
+                                Select Case ogg_reader("pubblicita")
                                     Case 1
                                         If tips = Application.ALLARMI_TIPO.mail Or tips = Application.ALLARMI_TIPO.all Then
-                                            Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 2)
+                                            Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 2)
                                         End If
                                     Case 2
                                         If tips = Application.ALLARMI_TIPO.sms Or tips = Application.ALLARMI_TIPO.all Then
-                                            Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 2)
+                                            Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 2)
                                         End If
                                     Case 3
                                         If tips = Application.ALLARMI_TIPO.all Then
-                                            Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 2)
+                                            Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, Nothing, ogg_sql, tips, 2)
                                         End If
                                 End Select
-                            Loop
+                            Next
                         End If
                     End If
                     If Not IsNothing(ogg_sql) Then ogg_sql.Close()
@@ -782,23 +793,25 @@ Public Class HomeWindow
                         rs.Close()
                         If okgo Then
                             Dim cmd_c As String = "SELECT id,nome,cognome,tel3,mail,pubblicita FROM db_clienti WHERE pubblicita>0"
-                            rs = New MySqlCommand(cmd_c, ogg_mys).ExecuteReader
-                            Do While rs.Read = True
-                                Select Case rs("pubblicita")
+                            Dim ogg_tab As New DataTable
+                            Dim ogg_da As New MySqlDataAdapter(cmd_c, ogg_mys)
+                            ogg_da.Fill(ogg_tab)
+                            For Each ogg_reader As DataRow In ogg_tab.Rows
+                                Select Case ogg_reader("pubblicita")
                                     Case 1
                                         If tips = Application.ALLARMI_TIPO.mail Or tips = Application.ALLARMI_TIPO.all Then
-                                            Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 2)
+                                            Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 2)
                                         End If
                                     Case 2
                                         If tips = Application.ALLARMI_TIPO.sms Or tips = Application.ALLARMI_TIPO.all Then
-                                            Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 2)
+                                            Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 2)
                                         End If
                                     Case 3
                                         If tips = Application.ALLARMI_TIPO.all Then
-                                            Check_Campagna_Log(allid, rs("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 2)
+                                            Check_Campagna_Log(allid, ogg_reader("id"), testo, at, Nothing, ogg_mys, Nothing, tips, 2)
                                         End If
                                 End Select
-                            Loop
+                            Next
                         End If
                     End If
                     If Not IsNothing(ogg_mys) Then ogg_mys.Close()
@@ -850,6 +863,8 @@ Public Class HomeWindow
                 ' start is made visible before Me.Close so that the Closing handler does not close
                 ' it as well.
                 start.Visibility = System.Windows.Visibility.Visible
+                start.Pan_Login.Visibility = System.Windows.Visibility.Visible
+                start.Btn_Close.Visibility = System.Windows.Visibility.Visible
                 start.Activate()
                 Me.Close()
             End If
@@ -899,11 +914,11 @@ Public Class HomeWindow
 
     Private Sub Timer_Messaggi_Tick(sender As Object, e As EventArgs)
         'GUARDO SE CI SONO MESSAGGI DA INVIARE
+        ' The timer is turned off before the checks, whose message box would let it tick again, so
+        ' both checks run once per opening of this window, one second after load.
+        timer_messaggi.IsEnabled = False
         Check_Campagna_Punti()
         Check_Clienti_Reminder()
-        ' The timer is turned off after the first tick, so both checks run once per opening of
-        ' this window, one second after load.
-        timer_messaggi.IsEnabled = False
     End Sub
 
     Private Sub Timer_Tick(sender As Object, e As EventArgs)
