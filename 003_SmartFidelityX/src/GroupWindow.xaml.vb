@@ -7,6 +7,7 @@ Partial Public Class GroupWindow
     '###################################################################################################
     Public RecId As Integer = 0             ' Record da caricare
     Public IsMod As Boolean = False         ' Indicatore Se scheda Modificata o No
+    Public Tipo As Integer = 1              ' Tipo del gruppo: 1 Convenzione, 0 Gruppo Clienti; Record_Load prende quello salvato
 
     '###################################################################################################
     '# Apertura e Chiusura finestra
@@ -108,6 +109,7 @@ Partial Public Class GroupWindow
             ' Tipo is used directly as the item index, so the item order in C_Tip (0 "-", 1
             ' "Convenzione", 2 "Altro", 3 "Base") must match the stored values.
             C_Tip.SelectedIndex = cv.Tipo
+            Tipo = cv.Tipo
             '
             'Chiusura Connessione Database
             If dbc IsNot Nothing Then dbc.Close()
@@ -118,7 +120,6 @@ Partial Public Class GroupWindow
             Me.Title = "Scheda Convenzione: " & cv.Nome
             'Limito Modifica Solo Per Le Convenzioni di Tipo Base < che non possono essere Modificate
             If cv.Tipo = 3 Then
-                ' The disabled name box also tells Record_Save to keep Tipo 3 for this group.
                 T_Nom.IsEnabled = False
             End If
         End If
@@ -192,21 +193,15 @@ Partial Public Class GroupWindow
         Dim cv_temp As New db_clienti_gruppi(-1, dbc, dbc1, dbc2, T_Nom.Text)
         '
         If cv_temp.Id > 0 Then
-            ' A new group whose name already belongs to a stored group is refused. The connections
+            ' A name that already belongs to another stored group is refused. The connections
             ' are closed before leaving.
-            If RecId = 0 Then
+            If cv_temp.Id <> RecId Then
                 '
                 'Chiusura Connessione Database
                 If dbc IsNot Nothing Then dbc.Close()
                 If dbc1 IsNot Nothing Then dbc1.Close()
                 If dbc2 IsNot Nothing Then dbc2.Close()
                 '
-                Windows.MessageBox.Show("Errore, La Convenzione risulta già presente", "Errore Salvataggio", Windows.MessageBoxButton.OK, Windows.MessageBoxImage.Error)
-                '
-                Exit Sub
-            End If
-        Else
-            If cv_temp.Id <> RecId Then
                 Windows.MessageBox.Show("Errore, La Convenzione risulta già presente", "Errore Salvataggio", Windows.MessageBoxButton.OK, Windows.MessageBoxImage.Error)
                 '
                 Exit Sub
@@ -238,13 +233,8 @@ Partial Public Class GroupWindow
             cv.Punti = 0
         End If
         '
-        If T_Nom.IsEnabled = False Then
-            ' Tipo follows the name box alone: only a loaded type 3 group keeps 3, and every other
-            ' save stores 1.
-            cv.Tipo = 3
-        Else
-            cv.Tipo = 1
-        End If
+        ' A loaded group keeps its stored tipo; a new one takes the tipo its caller set.
+        cv.Tipo = Tipo
         '
         If cv.Id > 0 Then
             cv.Rec_Mod(dbc, dbc1, dbc2)

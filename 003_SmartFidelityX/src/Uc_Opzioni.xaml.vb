@@ -33,11 +33,13 @@ Public Class Uc_Opzioni
         Sezione(Pan_Bak, btn Is Btn_Bak)
         Sezione(Pan_Gru, btn Is Btn_Gru)
         Sezione(Pan_Cam, btn Is Btn_Cam)
-        ' The two lists are saved by their own windows, so Salva is shown only with the options.
-        Sezione(Btn_Save, Not (btn Is Btn_Gru Or btn Is Btn_Cam))
+        Sezione(Pan_All, btn Is Btn_All)
+        ' The three lists are saved by their own windows or buttons, so Salva is shown only with the options.
+        Sezione(Btn_Save, Not (btn Is Btn_Gru Or btn Is Btn_Cam Or btn Is Btn_All))
 
         If btn Is Btn_Gru Then Gruppi_Archivio()
         If btn Is Btn_Cam Then Campgna_Archivio()
+        If btn Is Btn_All Then Allarmi_Archivio()
     End Sub
 
     Private Sub Sezione(pan As FrameworkElement, sel As Boolean)
@@ -224,11 +226,12 @@ Public Class Uc_Opzioni
         Base.Archivio("SELECT * FROM db_campagna ORDER BY DataOraI DESC", 0, Liv_Cam)
     End Sub
 
-    ' Id 0 opens a new record; -1 is a double click off the rows.
-    Private Sub Gruppo_Open(recid As Integer)
+    ' Id 0 opens a new record of the given tipo (1 convention, 0 client group); -1 is a double click off the rows.
+    Private Sub Gruppo_Open(recid As Integer, Optional tipo As Integer = 1)
         If recid < 0 Then Exit Sub
         Dim win As New GroupWindow
         win.RecId = recid
+        win.Tipo = tipo
         win.Show()
     End Sub
 
@@ -243,6 +246,10 @@ Public Class Uc_Opzioni
         Gruppo_Open(0)
     End Sub
 
+    Private Sub Btn_Gru_Cli_Click(sender As Object, e As RoutedEventArgs)
+        Gruppo_Open(0, 0)
+    End Sub
+
     Private Sub Btn_Cam_Nuo_Click(sender As Object, e As RoutedEventArgs)
         Campagna_Open(0)
     End Sub
@@ -253,6 +260,85 @@ Public Class Uc_Opzioni
 
     Private Sub Liv_Cam_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
         Campagna_Open(ListView_MouseDoubleClick(sender, e))
+    End Sub
+
+#End Region
+
+#Region "Messaggi"
+
+    ' Id of the db_allarmi rule in the fields; 0 is a new one.
+    Private All_Id As Integer = 0
+
+    Public Sub Allarmi_Archivio()
+        Base.Archivio("SELECT * FROM db_allarmi ORDER BY Tipo_Invio_Regola, Valore", 0, Liv_All)
+    End Sub
+
+    ''' <summary>
+    ''' Shows rule recid in the fields; 0 empties them for a new rule, switched on. Testo is the SMS
+    ''' text, a tab, then the mail text, as the readers split it.
+    ''' </summary>
+    Private Sub Allarme_Load(recid As Integer)
+        If recid < 0 Then Exit Sub
+        Dim CnS As SqlConnection = Database.SqlServer.Apri_Connessione()
+        Dim CnA As OleDbConnection = Database.Access.Apri_Connessione()
+        Dim CnM As MySqlConnection = Database.MySql.Apri_Connessione()
+        Dim al As New db_allarmi(recid, CnS, CnA, CnM)
+        If Not IsNothing(CnS) Then CnS.Close()
+        If Not IsNothing(CnA) Then CnA.Close()
+        If Not IsNothing(CnM) Then CnM.Close()
+
+        Dim txt() As String = Split(al.Testo & vbTab, vbTab)
+        All_Id = al.Id
+        Co_AReg.SelectedIndex = al.Tipo_Invio_Regola
+        T_AVal.Text = al.Valore
+        Co_ATip.SelectedIndex = al.Tipo_Invio
+        T_ASms.Text = txt(0)
+        T_AMai.Text = txt(1)
+        Ck_AOn.IsChecked = (recid = 0 Or al.OnOff <> 0)
+    End Sub
+
+    Private Sub Btn_All_Nuo_Click(sender As Object, e As RoutedEventArgs)
+        Allarme_Load(0)
+    End Sub
+
+    Private Sub Liv_All_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
+        Allarme_Load(ListView_MouseDoubleClick(sender, e))
+    End Sub
+
+    Private Sub Btn_All_Sav_Click(sender As Object, e As RoutedEventArgs)
+        Dim CnS As SqlConnection = Database.SqlServer.Apri_Connessione()
+        Dim CnA As OleDbConnection = Database.Access.Apri_Connessione()
+        Dim CnM As MySqlConnection = Database.MySql.Apri_Connessione()
+        Dim al As New db_allarmi(All_Id, CnS, CnA, CnM)
+        al.Tipo_Invio_Regola = Co_AReg.SelectedIndex
+        al.Valore = Val(T_AVal.Text)
+        al.Tipo_Invio = Co_ATip.SelectedIndex
+        al.Testo = T_ASms.Text & vbTab & T_AMai.Text
+        al.OnOff = If(Ck_AOn.IsChecked = True, 1, 0)
+        If All_Id > 0 Then
+            al.Rec_Mod(CnS, CnA, CnM)
+        Else
+            All_Id = al.Rec_Add(CnS, CnA, CnM)
+        End If
+        If Not IsNothing(CnS) Then CnS.Close()
+        If Not IsNothing(CnA) Then CnA.Close()
+        If Not IsNothing(CnM) Then CnM.Close()
+        Allarmi_Archivio()
+    End Sub
+
+    Private Sub Btn_All_Del_Click(sender As Object, e As RoutedEventArgs)
+        If All_Id = 0 Then Exit Sub
+        If MessageBox.Show("Sei sicuro di voler eliminare il Messaggio?", "Conferma Eliminazione", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
+            Dim CnS As SqlConnection = Database.SqlServer.Apri_Connessione()
+            Dim CnA As OleDbConnection = Database.Access.Apri_Connessione()
+            Dim CnM As MySqlConnection = Database.MySql.Apri_Connessione()
+            Database.Azioni.Rec_Delete("db_allarmi", All_Id, CnS, CnA, CnM)
+            If Not IsNothing(CnS) Then CnS.Close()
+            If Not IsNothing(CnA) Then CnA.Close()
+            If Not IsNothing(CnM) Then CnM.Close()
+            Allarme_Load(0)
+            Allarmi_Archivio()
+        End If
     End Sub
 
 #End Region
