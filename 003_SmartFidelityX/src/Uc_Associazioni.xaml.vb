@@ -170,7 +170,7 @@ Public Class Uc_Associazioni
         Dim sql As New StringBuilder
         Dim gr As db_clienti_gruppi
 
-        sql.Append(Query_Multi(T_RagSoc.Text.Trim, "ragsoc"))
+        sql.Append(Query_Multi(T_RagSoc.Text.Trim, "ragsociale"))
         sql.Append(Query_Multi(T_Cognome.Text.Trim, "cognome"))
         sql.Append(Query_Multi(T_Nome.Text.Trim, "nome"))
         sql.Append(Query_Multi(T_Cel1.Text.Trim, "tel1"))

@@ -239,6 +239,7 @@ Partial Public Class ClientWindow
     End Function
 
     Private Sub Tab_Cli_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
+        If e.OriginalSource IsNot sender Then Exit Sub
         ' The movements and notes tabs reload from the database every time they are selected.
         Select Case Tab_Cli.SelectedIndex
             Case 2

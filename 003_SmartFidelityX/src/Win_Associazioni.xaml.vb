@@ -371,7 +371,7 @@ Leggi_Ancora:
         Dim ogg_sql As System.Data.SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione()
         Dim ogg_ole As System.Data.OleDb.OleDbConnection = Database.Access.Apri_Connessione()
         Dim ogg_mys As MySql.Data.MySqlClient.MySqlConnection = Database.MySql.Apri_Connessione()
-        Dim ogg_cli As New db_clienti(Me.RecId, ogg_sql, ogg_ole, ogg_mys, "", "")
+        Dim ogg_cli As New db_associazioni(Me.RecId, ogg_sql, ogg_ole, ogg_mys, "")
         If ogg_sql IsNot Nothing Then ogg_sql.Close()
         If ogg_ole IsNot Nothing Then ogg_ole.Close()
         If ogg_mys IsNot Nothing Then ogg_mys.Close()
@@ -580,6 +580,7 @@ Leggi_Ancora:
     End Function
 
     Private Sub Tab_Cli_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
+        If e.OriginalSource IsNot sender Then Exit Sub
         '
         Select Case Tab_Cli.SelectedIndex
             Case 2 ' Archivio Movimenti
@@ -745,7 +746,7 @@ Leggi_Ancora:
         ' the month is always two digits: for month 4 the range is Y04010000 to Y04309999, and for
         ' month 11 it is Y11010000 to Y11309999, where Y is the current year.
         If mese = 0 Then
-            Sql = "WHERE cliente_id=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "01010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "12319999')"
+            Sql = "WHERE associato=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "01010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "12319999')"
             Where = "Anno " & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now())
         Else
             Select Case mese
@@ -753,20 +754,20 @@ Leggi_Ancora:
                     ' Month 11 is already two digits, so it takes the branch without the "0"
                     ' prefix.
                     If mese <> 11 Then
-                        Sql = "WHERE cliente_id=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "309999')"
+                        Sql = "WHERE associato=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "309999')"
                     Else
-                        Sql = "WHERE cliente_id=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "309999')"
+                        Sql = "WHERE associato=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "309999')"
                     End If
 
                 Case 2
-                    Sql = "WHERE cliente_id=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "02010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "02289999')"
+                    Sql = "WHERE associato=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "02010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "02289999')"
                 Case Else
                     ' Months 10 and 12 land here and need no padding; 1, 3, 5, 7 and 8 get the "0"
                     ' and end on day 31.
                     If mese >= 10 Then
-                        Sql = "WHERE cliente_id=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "319999')"
+                        Sql = "WHERE associato=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & mese & "319999')"
                     Else
-                        Sql = "WHERE cliente_id=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "319999')"
+                        Sql = "WHERE associato=" & Me.RecId & " AND (dataora>='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "010000' AND dataora<='" & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now()) & "0" & mese & "319999')"
                     End If
             End Select
             Where = ConvElraren.GetMonthName(mese.ToString) & " " & Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.Now())
@@ -884,7 +885,7 @@ Leggi_Ancora:
             Dim ogg_sql As System.Data.SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione()
             Dim ogg_ole As System.Data.OleDb.OleDbConnection = Database.Access.Apri_Connessione()
             Dim ogg_mys As MySql.Data.MySqlClient.MySqlConnection = Database.MySql.Apri_Connessione()
-            Dim ogg_cli As New db_clienti(Me.RecId, ogg_sql, ogg_ole, ogg_mys, "", "")
+            Dim ogg_cli As New db_associazioni(Me.RecId, ogg_sql, ogg_ole, ogg_mys, "")
             Dim ogg_ann As New db_clienti_note()
             ogg_ann.Sync_Id = 0
             ogg_ann.Sync_Tx = ""
