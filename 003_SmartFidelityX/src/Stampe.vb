@@ -386,12 +386,12 @@ Public Class Stampe
 
                     ' "send_dataora" is accepted as a header alias, but the value still comes from
                     ' the dataora column.
-                    Case "data ora", "send_dataora"
+                    Case "data ora", "data/ora", "send_dataora"
                         If row("dataora") > "" Then
                             Return Mid(row("dataora"), 7, 2) & "/" & Mid(row("dataora"), 5, 2) & "/" & Mid(row("dataora"), 1, 4) & " " & Mid(row("dataora"), 9, 2) & ":" & Mid(row("dataora"), 11, 2) & ":" & Mid(row("dataora"), 13, 2)
                         End If
 
-                    Case "tipologia"
+                    Case "tipologia", "tipo"
                         Select Case row("tipo")
                             Case "acq" : Return "Acquisto"
                             Case "acqcr" : Return "Acquisto"
@@ -499,7 +499,7 @@ Public Class Stampe
         '*** Frmatto la colonna x x
         Select Case campo.ToLower
             Case "id" : Return TextAlignment.Right '******************* *** OK
-            Case "data ora", "send_dataora" : Return TextAlignment.Center '****** Ok
+            Case "data ora", "data/ora", "send_dataora" : Return TextAlignment.Center '****** Ok
             Case "tipologia" : Return TextAlignment.Left '*************** Ok
             Case "cliente" : Return TextAlignment.Left
             Case "punti" : Return TextAlignment.Right '************************ Ok
