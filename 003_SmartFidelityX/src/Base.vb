@@ -483,7 +483,7 @@ Public Class Base
         If ogg_mys IsNot Nothing Then ogg_mys.Close()
     End Sub
 
-    Public Shared Sub Mov_Acquisto_Contanti(ByVal Cli As db_clienti, ByVal punti As Single, ByVal credito As Single, ByVal nota As String)
+    Public Shared Sub Mov_Acquisto_Contanti(ByVal Cli As db_clienti, ByVal punti As Double, ByVal credito As Single, ByVal nota As String)
         Dim ogg_sql As SqlConnection = Database.SqlServer.Apri_Connessione
         Dim ogg_ole As OleDb.OleDbConnection = Database.Access.Apri_Connessione
         Dim ogg_mys = Database.MySql.Apri_Connessione
@@ -500,7 +500,7 @@ Public Class Base
         Mov.Cliente_Id = Cli.Id
         Mov.Cliente_Tx = Cli.Cognome & " " & Cli.Nome
         Mov.Utente_Id = My.Application.Login_Id
-        Mov.Punti = punti
+        Mov.Punti = punti - Cli.Punti
         Mov.Credito = credito
         Mov.Descrizione = nota
         Mov.OnOff = 1
@@ -508,14 +508,14 @@ Public Class Base
 
         Mov.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
 
-        Base.Db_Command("UPDATE db_clienti SET punti = " & Replace(Mov.Punti, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
+        Base.Db_Command("UPDATE db_clienti SET punti = " & Replace(punti, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
 
         If ogg_sql IsNot Nothing Then ogg_sql.Close()
         If ogg_ole IsNot Nothing Then ogg_ole.Close()
         If ogg_mys IsNot Nothing Then ogg_mys.Close()
     End Sub
 
-    Public Shared Sub Mov_Acquisto_Credito(ByVal Cli As db_clienti, ByVal punti As Single, ByVal credito As Single, ByVal nota As String)
+    Public Shared Sub Mov_Acquisto_Credito(ByVal Cli As db_clienti, ByVal punti As Double, ByVal credito As Single, ByVal nota As String)
         Dim ogg_sql As SqlConnection = Database.SqlServer.Apri_Connessione
         Dim ogg_ole As OleDb.OleDbConnection = Database.Access.Apri_Connessione
         Dim ogg_mys = Database.MySql.Apri_Connessione
@@ -532,7 +532,7 @@ Public Class Base
         Mov.Cliente_Id = Cli.Id
         Mov.Cliente_Tx = Cli.Cognome & " " & Cli.Nome
         Mov.Utente_Id = My.Application.Login_Id
-        Mov.Punti = punti
+        Mov.Punti = punti - Cli.Punti
         Mov.Credito = credito
         Mov.Descrizione = nota
         Mov.OnOff = 1
@@ -540,14 +540,14 @@ Public Class Base
 
         Mov.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
 
-        Base.Db_Command("UPDATE db_clienti SET punti =  " & Replace(Mov.Punti, ",", ".") & ", credito = credito - " & Replace(Mov.Credito, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
+        Base.Db_Command("UPDATE db_clienti SET punti =  " & Replace(punti, ",", ".") & ", credito = credito - " & Replace(Mov.Credito, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
         Base.Db_Command("UPDATE db_clienti SET credito = 0 WHERE id = " & Cli.Id & " AND credito < 0", ogg_sql, ogg_ole, ogg_mys)
 
         If ogg_sql IsNot Nothing Then ogg_sql.Close()
         If ogg_ole IsNot Nothing Then ogg_ole.Close()
         If ogg_mys IsNot Nothing Then ogg_mys.Close()
     End Sub
-    Public Shared Sub Mov_Acquisto_Credito(ByVal Cli As db_clienti, ByVal punti As Single, ByVal credito As Single, ByVal nota As String, ByVal amico As Boolean)
+    Public Shared Sub Mov_Acquisto_Credito(ByVal Cli As db_clienti, ByVal punti As Double, ByVal credito As Single, ByVal nota As String, ByVal amico As Boolean)
         Dim ogg_sql As SqlConnection = Database.SqlServer.Apri_Connessione
         Dim ogg_ole As OleDb.OleDbConnection = Database.Access.Apri_Connessione
         Dim ogg_mys = Database.MySql.Apri_Connessione
@@ -564,7 +564,7 @@ Public Class Base
         Mov.Cliente_Id = Cli.Id
         Mov.Cliente_Tx = Cli.Cognome & " " & Cli.Nome
         Mov.Utente_Id = My.Application.Login_Id
-        Mov.Punti = punti
+        Mov.Punti = punti - Cli.Punti
         Mov.Credito = credito
         Mov.Descrizione = nota
         Mov.OnOff = 1
@@ -573,10 +573,10 @@ Public Class Base
         Mov.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
 
         If amico Then
-            Base.Db_Command("UPDATE db_clienti SET punti =  " & Replace(Mov.Punti, ",", ".") & ", creditoamico = creditoamico - " & Replace(Mov.Credito, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
+            Base.Db_Command("UPDATE db_clienti SET punti =  " & Replace(punti, ",", ".") & ", creditoamico = creditoamico - " & Replace(Mov.Credito, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
             Base.Db_Command("UPDATE db_clienti SET creditoamico = 0 WHERE id = " & Cli.Id & " AND creditoamico < 0", ogg_sql, ogg_ole, ogg_mys)
         Else
-            Base.Db_Command("UPDATE db_clienti SET punti =  " & Replace(Mov.Punti, ",", ".") & ", credito = credito - " & Replace(Mov.Credito, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
+            Base.Db_Command("UPDATE db_clienti SET punti =  " & Replace(punti, ",", ".") & ", credito = credito - " & Replace(Mov.Credito, ",", ".") & ", data_mov = '" & Mov.Dataora & "' WHERE id = " & Cli.Id, ogg_sql, ogg_ole, ogg_mys)
             Base.Db_Command("UPDATE db_clienti SET credito = 0 WHERE id = " & Cli.Id & " AND credito < 0", ogg_sql, ogg_ole, ogg_mys)
         End If
 
@@ -1512,6 +1512,29 @@ Public Class Base
         Catch ex As DivideByZeroException
 
         End Try
+    End Function
+
+    ' Points earned by a purchase, shared by the cash desk and the client record. Opz_arrotonda
+    ' selects the rounding: 0 keeps two decimals, 2 drops the fraction, 1 rounds any fraction up.
+    ' Points are Opz_Punti per Opz_Punti_val spent. With 1 point per 10 and a purchase of 25 the
+    ' raw value is 2.5, giving 2.50, 2 or 3. FormatNumber returns text that is converted back to
+    ' Double.
+    Public Shared Function Punti_Acquisto(ByVal acq As Single) As Double
+        Dim punti_tot As Double = 0
+        Select Case My.Application.Opz_arrotonda
+            Case 0
+                punti_tot = FormatNumber(My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq, 2)
+            Case 2
+                punti_tot = Int(My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq)
+            Case 1
+                punti_tot = My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq
+                If Base.isDecimal(punti_tot) = True Then
+                    punti_tot = Int(punti_tot) + 1
+                Else
+                    punti_tot = Int(punti_tot)
+                End If
+        End Select
+        Return punti_tot
     End Function
 
     Public Shared Function leggi_file(ByVal nome_file As String) As String

@@ -308,8 +308,6 @@ Public Class db_associazioni
     Sub New(ByVal Reader As SqlClient.SqlDataReader)
         Dim myField As System.Reflection.FieldInfo
         dbInizializza(Me, Tabella_Type())
-        ' Columns are read by field name (TaxCode, Phone1, Phone2, Phone3), not by the names
-        ' listed in Tabella_Campi (cf, tel1, tel2, tel3).
         For Each myField In Tabella_Type().GetFields
             If Not IsDBNull(Reader.Item(myField.Name)) Then
                 myField.SetValue(Me, Reader.Item(myField.Name))
@@ -355,8 +353,8 @@ Public Class db_campagna
     Public DataOraI As String
     Public DataOraF As String
     Public Punti As Integer
-    Public SpesaMinima As Single
-    Public Sconto As Single
+    Public SpesaMinima As Double
+    Public Sconto As Double
     Public Giorno As String
     Public OnOff As Integer
     Public Nome As String
@@ -403,8 +401,6 @@ Public Class db_campagna
     Sub New(ByVal Reader As SqlClient.SqlDataReader)
         Dim myField As System.Reflection.FieldInfo
         dbInizializza(Me, Tabella_Type())
-        ' The Options field is read from a column named Options, while Tabella_Campi lists
-        ' Opzioni.
         For Each myField In Tabella_Type().GetFields
             If Not IsDBNull(Reader.Item(myField.Name)) Then
                 myField.SetValue(Me, Reader.Item(myField.Name))

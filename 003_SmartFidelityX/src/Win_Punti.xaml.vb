@@ -295,12 +295,12 @@ Partial Public Class PointsWindow
                 ' added in Loaded.
                 Select Case Co_Acq.SelectedIndex
                     Case 0
-                        ' Int drops the fractional part. For example, a spend of 45 at an
-                        ' Opz_Punti rate of 0.1 earns Int(4.5) = 4 points, added to the balance
+                        ' Points follow the cash desk's rule (Punti_Acquisto): with 1 point per 10
+                        ' a spend of 45 earns 4.50, 4 or 5 by Opz_arrotonda, added to the balance
                         ' that Mov_Acquisto_Contanti stores. The amount is passed unrounded.
-                        Mov_Acquisto_Contanti(Cli, Cli.Punti + Int(0 + T_Val.Text.Trim * My.Application.Opz_Punti), 0 + T_Val.Text.Trim, T_Desc.Text.Trim)
+                        Mov_Acquisto_Contanti(Cli, Cli.Punti + Punti_Acquisto(0 + T_Val.Text.Trim), 0 + T_Val.Text.Trim, T_Desc.Text.Trim)
                     Case 1
-                        Mov_Acquisto_Credito(Cli, Cli.Punti + Int(0 + T_Val.Text.Trim * My.Application.Opz_Punti), 0 + T_Val.Text.Trim, T_Desc.Text.Trim)
+                        Mov_Acquisto_Credito(Cli, Cli.Punti + Punti_Acquisto(0 + T_Val.Text.Trim), 0 + T_Val.Text.Trim, T_Desc.Text.Trim)
                 End Select
             Case MovTipoEnum.CaricoPunti
                 Mov_Punti(Cli, Int(0 + T_Val.Text.Trim), T_Desc.Text.Trim, False, Nothing)

@@ -575,24 +575,7 @@ Partial Public Class Uc_Home
         ' nuovo_credito minus acq plus the discount, so 80 of credit, 50 spent and 5 of discount
         ' show 35.
         Dim pto_sconto As Single = acq * Sconto / 100
-        Dim punti_tot As Double = 0
-        ' Opz_arrotonda selects the rounding: 0 keeps two decimals, 2 drops the fraction, 1 rounds
-        ' any fraction up. Points are Opz_Punti per Opz_Punti_val spent. With 1 point per 10 and a
-        ' purchase of 25 the raw value is 2.5, giving 2.50, 2 or 3. FormatNumber returns text that
-        ' is converted back to Double.
-        Select Case My.Application.Opz_arrotonda
-            Case 0
-                punti_tot = FormatNumber(My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq, 2)
-            Case 2
-                punti_tot = Int(My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq)
-            Case 1
-                punti_tot = My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq
-                If Base.isDecimal(punti_tot) = True Then
-                    punti_tot = Int(punti_tot) + 1
-                Else
-                    punti_tot = Int(punti_tot)
-                End If
-        End Select
+        Dim punti_tot As Double = Base.Punti_Acquisto(acq)
         ' Campaign points are added after the rounding, so they are never rounded again. With 2.5
         ' base points in mode 2 and a 10-point campaign, the award is 12.
         punti_tot += punti
@@ -619,7 +602,11 @@ Partial Public Class Uc_Home
             Case 2
                 punti_tot = Int(cliente.Punti + punti_tot)
             Case 1
-                punti_tot = Int(cliente.Punti + punti_tot) + 1
+                If Base.isDecimal(cliente.Punti + punti_tot) = True Then
+                    punti_tot = Int(cliente.Punti + punti_tot) + 1
+                Else
+                    punti_tot = Int(cliente.Punti + punti_tot)
+                End If
         End Select
         dett.L_Val5.Content = punti_tot
         dett.L_Val6.Content = FormatNumber(nuovo_credito, 2) & " " & My.Application.Opz_Valuta
@@ -636,7 +623,7 @@ Partial Public Class Uc_Home
 
         If dett.DialogResult = True Then
 
-            Base.Mov_Acquisto_Credito(cliente, punti_tot, acq, dett.T_Nota.Text.Trim, diamico)
+            Base.Mov_Acquisto_Credito(cliente, punti_tot, acq - pto_sconto, dett.T_Nota.Text.Trim, diamico)
             ' Porta_Amico receives the full amount entered, before the group discount.
             Porta_Amico(cliente.Amico, cliente.Associato, acq, cliente)
 
@@ -679,22 +666,9 @@ Partial Public Class Uc_Home
         Dim sconto_camp As Integer = 0
         Dim arr_id As New ArrayList
         Campagna_Attiva(acq, punti, sconto_camp, arr_id)
-        Dim punti_tot As Double = 0
         ' Same points formula and rounding modes as the credit purchase: 1 point per 10 on 25
         ' gives 2.50, 2 or 3.
-        Select Case My.Application.Opz_arrotonda
-            Case 0
-                punti_tot = FormatNumber(My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq, 2)
-            Case 2
-                punti_tot = Int(My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq)
-            Case 1
-                punti_tot = My.Application.Opz_Punti / My.Application.Opz_Punti_val * acq
-                If Base.isDecimal(punti_tot) = True Then
-                    punti_tot = Int(punti_tot) + 1
-                Else
-                    punti_tot = Int(punti_tot)
-                End If
-        End Select
+        Dim punti_tot As Double = Base.Punti_Acquisto(acq)
         punti_tot += punti
 
         Dim dett As New RegistrationWindow
@@ -1052,9 +1026,10 @@ Partial Public Class Uc_Home
 
     ''' <summary>
     ''' Deletes the log row that marks an alarm as already sent to this customer, so Soglia_Add can
-    ''' send it again. It looks up the rule of the given type whose Valore is at or below the
-    ''' current points, and the last row read wins. If none matches, al_id stays -1 and the delete
-    ''' runs with allarme=-1. Only the connection for Db_Tip is opened.
+    ''' send it again once the balance rises past it. It looks up the rule of the given type whose
+    ''' Valore is above the current points, or credit for sogliacredito, and the last row read wins.
+    ''' If none matches, al_id stays -1 and the delete runs with allarme=-1. Only the connection for
+    ''' Db_Tip is opened.
     ''' </summary>
     Public Sub Soglia_Del(tipomov As Application.ALLARMI_REGOLA)
 
@@ -1065,9 +1040,9 @@ Partial Public Class Uc_Home
 
         Select Case tipomov
             Case Application.ALLARMI_REGOLA.sogliapunti
-                c = "SELECT id FROM db_allarmi WHERE Valore<=" & CInt(cliente.Punti) & " AND Tipo_Invio_Regola=" & Application.ALLARMI_REGOLA.sogliapunti
+                c = "SELECT id FROM db_allarmi WHERE Valore>" & CInt(cliente.Punti) & " AND Tipo_Invio_Regola=" & Application.ALLARMI_REGOLA.sogliapunti
             Case Application.ALLARMI_REGOLA.sogliacredito
-                c = "SELECT id FROM db_allarmi WHERE Valore<=" & CInt(cliente.Punti) & " AND Tipo_Invio_Regola=" & Application.ALLARMI_REGOLA.sogliacredito
+                c = "SELECT id FROM db_allarmi WHERE Valore>" & CInt(cliente.Credito) & " AND Tipo_Invio_Regola=" & Application.ALLARMI_REGOLA.sogliacredito
         End Select
 
         Dim al_id As Integer = -1
@@ -1595,7 +1570,12 @@ Partial Public Class Uc_Home
                         da_prendere = True
                     End If
 
+                    If da_prendere = False Then Continue Do
                     If ora_daI = "NO" And ora_aI = "NO" Then
+
+                        punti += rs.Item("punti")
+                        sconto += rs.Item("sconto")
+                        arr_id.Add(rs.Item("id"))
 
                     ElseIf ora_daI = "NO" And ora_aI <> "NO" Then
 
@@ -1718,6 +1698,7 @@ Partial Public Class Uc_Home
                         da_prendere = True
                     End If
 
+                    If da_prendere = False Then Continue Do
                     If ora_daI = "NO" And ora_aI = "NO" Then
                         punti += rs.Item("punti")
                         sconto += rs.Item("sconto")
@@ -1836,6 +1817,7 @@ Partial Public Class Uc_Home
                         da_prendere = True
                     End If
 
+                    If da_prendere = False Then Continue Do
                     If ora_daI = "NO" And ora_aI = "NO" Then
                         punti += rs.Item("punti")
                         sconto += rs.Item("sconto")

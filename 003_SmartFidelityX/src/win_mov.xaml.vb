@@ -106,10 +106,12 @@ Partial Public Class MovementWindow
             Me.CreditLabel.Content = ""
         End If
 
-        ' Only acqcr purchases show a payment method.
+        ' Only acq and acqcr purchases show a payment method.
         Select Case Rec.Tipo
-            Case "acqcr"
+            Case "acq"
                 Me.PaymentLabel.Content = "Contanti"
+            Case "acqcr"
+                Me.PaymentLabel.Content = "Credito"
             Case Else
                 Me.PaymentLabel.Content = ""
         End Select
