@@ -483,13 +483,13 @@ Partial Public Class Uc_Sta
 
 #Region "GRAFICO PUNTI"
     ''' <summary>
-    ''' This returns the JOIN plus a HAVING clause for one movement type. The date arguments must
-    ''' already carry the "000000"/"999999" suffixes. The parenthesis opened after HAVING is closed
+    ''' This returns the JOIN plus a WHERE clause for one movement type. The date arguments must
+    ''' already carry the "000000"/"999999" suffixes. The parenthesis opened after WHERE is closed
     ''' at the end.
     ''' </summary>
     Public Function grafico_Punti_Query(ByVal tipo As String, ByVal data1 As String, ByVal data2 As String) As String
         Dim tmp As New StringBuilder
-        tmp.Append("INNER JOIN db_clienti ON db_mov.cliente_id = db_clienti.id HAVING (db_mov.tipo='" & tipo & "'")
+        tmp.Append("INNER JOIN db_clienti ON db_mov.cliente_id = db_clienti.id WHERE (db_mov.tipo='" & tipo & "'")
 
         tmp.Append(" AND (db_mov.dataora>='" & data1 & "'")
         tmp.Append(" AND db_mov.dataora<='" & data2 & "')")
@@ -523,7 +523,7 @@ Partial Public Class Uc_Sta
             If Not (sql_conM Is Nothing) Then sql_conM.Close()
         End If
 
-        ' This closes the parenthesis opened after HAVING; every appended filter must stay inside
+        ' This closes the parenthesis opened after WHERE; every appended filter must stay inside
         ' it.
         tmp.Append(")")
         Return tmp.ToString
@@ -561,16 +561,16 @@ Partial Public Class Uc_Sta
         Do
             ' Loaded points are the sum of the acq, acqcr and cp types; this must match the types
             ' used in Load_Generale.
-            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("acq", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
-            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("acqcr", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
-            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("cp", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("acq", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("acqcr", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("cp", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
             If Quantita > 0 Then
                 ogg = New Clienti_Point
                 ogg.Data = data_da.Date
                 ogg.Numero = Quantita
                 grafico_Punti_c.Add(ogg)
             End If
-            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("sp", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Punti_Query("sp", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
             ' The sp sums are negative, so only a negative total is plotted.
             If Quantita < 0 Then
                 ogg = New Clienti_Point
@@ -597,14 +597,14 @@ Partial Public Class Uc_Sta
     ''' </summary>
     Public Function grafico_Associazioni_Query(ByVal tipo As String, ByVal data1 As String, ByVal data2 As String) As String
         Dim tmp As New StringBuilder
-        tmp.Append("INNER JOIN db_associazioni ON db_mov.cliente_id = db_associazioni.id HAVING (db_mov.tipo='" & tipo & "'")
+        tmp.Append("INNER JOIN db_associazioni ON db_mov.associato = db_associazioni.id WHERE (db_mov.tipo='" & tipo & "'")
 
         tmp.Append(" AND (db_mov.dataora>='" & data1 & "'")
         tmp.Append(" AND db_mov.dataora<='" & data2 & "')")
 
         'CITTA
         If T_Citt.Text > "" Then
-            tmp.Append(" AND " & "db_clienti.citta='" & Replace(T_Citt.Text, "'", "''") & "'")
+            tmp.Append(" AND " & "db_associazioni.citta='" & Replace(T_Citt.Text, "'", "''") & "'")
         End If
 
         'LISTA ASSOCIAZIONI
@@ -669,16 +669,16 @@ Partial Public Class Uc_Sta
         grafico_Associazioni_pun_del.Clear()
         Do
             'PUNTI CLIENTI
-            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("acq", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
-            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("acqcr", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
-            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("cp", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("acq", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("acqcr", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Quantita + Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("cp", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
             If Quantita > 0 Then
                 ogg = New Clienti_Point
                 ogg.Data = data_da.Date
                 ogg.Numero = Quantita
                 grafico_Associazioni_pun_add.Add(ogg)
             End If
-            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("sp", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
+            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("sp", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.punti", sql_conS, sql_conA, sql_conM)
             If Quantita < 0 Then
                 ogg = New Clienti_Point
                 ogg.Data = data_da.Date
@@ -687,14 +687,14 @@ Partial Public Class Uc_Sta
             End If
 
             'CREDITI CLIENTI
-            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("cc", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.credito", sql_conS, sql_conA, sql_conM)
+            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("cc", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.credito", sql_conS, sql_conA, sql_conM)
             If Quantita > 0 Then
                 ogg = New Clienti_Point
                 ogg.Data = data_da.Date
                 ogg.Numero = Quantita
                 grafico_Associazioni_cre_add.Add(ogg)
             End If
-            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("sc", Format(data_da, "yyyyMMdd") & "000000", Format(data_a, "yyyyMMdd") & "999999"), "db_mov.credito", sql_conS, sql_conA, sql_conM)
+            Quantita = Database.Azioni.Rec_Sum("db_mov", grafico_Associazioni_Query("sc", Format(data_da, "yyyyMMdd") & "000000", Format(data_da, "yyyyMMdd") & "999999"), "db_mov.credito", sql_conS, sql_conA, sql_conM)
             If Quantita < 0 Then
                 ogg = New Clienti_Point
                 ogg.Data = data_da.Date

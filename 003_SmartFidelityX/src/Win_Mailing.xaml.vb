@@ -410,6 +410,7 @@ Partial Public Class MailingListWindow
         Dim Ele_Men As String = ""
         ' If Liv_Cli has no DataTable yet, the exception is caught and the save goes on with
         ' Elenco_Id as it was.
+        If tab_Cli IsNot Nothing Then Elenco_Id = ""
         Try
             For a As Integer = 0 To tab_Cli.Rows.Count - 1
                 If tab_Cli.Rows(a)("attivo") = True Then
@@ -480,6 +481,7 @@ Partial Public Class MailingListWindow
         Else
             Elem.Rec_Add(SqlConnect, OleDbConnect, MySqlConnect)
         End If
+        Me.RecId = Elem.Id
 
         If Not SqlConnect Is Nothing Then SqlConnect.Close()
         If Not OleDbConnect Is Nothing Then OleDbConnect.Close()
@@ -587,19 +589,19 @@ Partial Public Class MailingListWindow
             Case 1 ' Settimana Scorsa
                 ' Cases 1 to 4 match only purchases made on that exact day. Case 5 matches any day
                 ' on or before 365 days ago.
-                OpzFiltro.Append("AND data_mov = '" & Format(DateAdd(DateInterval.Day, -7, Now()), "yyyyMMdd") & "'")
+                OpzFiltro.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Day, -7, Now()), "yyyyMMdd") & "%'")
 
             Case 2
-                OpzFiltro.Append("AND data_mov = '" & Format(DateAdd(DateInterval.Month, -1, Now()), "yyyyMMdd") & "'")
+                OpzFiltro.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Month, -1, Now()), "yyyyMMdd") & "%'")
 
             Case 3
-                OpzFiltro.Append("AND data_mov = '" & Format(DateAdd(DateInterval.Month, -3, Now()), "yyyyMMdd") & "'")
+                OpzFiltro.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Month, -3, Now()), "yyyyMMdd") & "%'")
 
             Case 4
-                OpzFiltro.Append("AND data_mov = '" & Format(DateAdd(DateInterval.Month, -6, Now()), "yyyyMMdd") & "'")
+                OpzFiltro.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Month, -6, Now()), "yyyyMMdd") & "%'")
 
             Case 5
-                OpzFiltro.Append("AND data_mov <= '" & Format(DateAdd(DateInterval.Day, -365, Now()), "yyyyMMdd") & "'")
+                OpzFiltro.Append(" AND data_mov <= '" & Format(DateAdd(DateInterval.Day, -365, Now()), "yyyyMMdd") & "'")
 
         End Select
 
@@ -609,11 +611,11 @@ Partial Public Class MailingListWindow
                 ' Tutti
 
             Case 1 ' Settimana Entrante
-                ' The birthday is compared as MMdd text, with a lower bound only.
-                OpzFiltro.Append("AND compleanno >='" & Format(DateAdd(DateInterval.Day, -7, Now()), "MMdd") & "'")
+                ' The birthday is compared as MMdd text, from the lower bound through today.
+                OpzFiltro.Append(" AND compleanno >='" & Format(DateAdd(DateInterval.Day, -7, Now()), "MMdd") & "' AND compleanno <='" & Format(Now(), "MMdd") & "'")
 
             Case 2
-                OpzFiltro.Append("AND compleanno >='" & Format(DateAdd(DateInterval.Month, -1, Now()), "MMdd") & "'")
+                OpzFiltro.Append(" AND compleanno >='" & Format(DateAdd(DateInterval.Month, -1, Now()), "MMdd") & "' AND compleanno <='" & Format(Now(), "MMdd") & "'")
 
         End Select
 

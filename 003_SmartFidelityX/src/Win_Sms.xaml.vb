@@ -453,24 +453,24 @@ Partial Public Class SmsWindow
         Select Case AcquisitionCombo.SelectedIndex
             Case 0 'Tutti
             Case 1 'Una settimana fa
-                Sql.Append(" AND data_mov = '" & Format(DateAdd(DateInterval.Day, -7, Now), "yyyyMMdd") & "'")
+                Sql.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Day, -7, Now), "yyyyMMdd") & "%'")
             Case 2 'Un mese fa
-                Sql.Append(" AND data_mov = '" & Format(DateAdd(DateInterval.Month, -1, Now), "yyyyMMdd") & "'")
+                Sql.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Month, -1, Now), "yyyyMMdd") & "%'")
             Case 3 'Tre mesi fa
-                Sql.Append(" AND data_mov = '" & Format(DateAdd(DateInterval.Month, -3, Now), "yyyyMMdd") & "'")
+                Sql.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Month, -3, Now), "yyyyMMdd") & "%'")
             Case 4 'Sei mesi fa
-                Sql.Append(" AND data_mov = '" & Format(DateAdd(DateInterval.Month, -6, Now), "yyyyMMdd") & "'")
+                Sql.Append(" AND data_mov LIKE '" & Format(DateAdd(DateInterval.Month, -6, Now), "yyyyMMdd") & "%'")
             Case 5 'Un anno fa
                 Sql.Append(" AND data_mov <= '" & Format(DateAdd(DateInterval.Day, -365, Now), "yyyyMMdd") & "'")
 
         End Select
-        ' compleanno is compared as MMdd text against a lower bound only.
+        ' compleanno is compared as MMdd text, from the lower bound through today.
         Select Case BirthdayCombo.SelectedIndex
             Case 0 'Tutti
             Case 1 'Questa settimana
-                Sql.Append(" AND compleanno >='" & Format(DateAdd(DateInterval.Day, -7, Now), "MMdd") & "'")
+                Sql.Append(" AND compleanno >='" & Format(DateAdd(DateInterval.Day, -7, Now), "MMdd") & "' AND compleanno <='" & Format(Now, "MMdd") & "'")
             Case 2 'Questo mese
-                Sql.Append(" AND compleanno >='" & Format(DateAdd(DateInterval.Month, -1, Now), "MMdd") & "'")
+                Sql.Append(" AND compleanno >='" & Format(DateAdd(DateInterval.Month, -1, Now), "MMdd") & "' AND compleanno <='" & Format(Now, "MMdd") & "'")
         End Select
         Return Sql.ToString
     End Function
@@ -508,9 +508,8 @@ Partial Public Class SmsWindow
 
                 Btn_Next.ToolTip = "Avanti"
                 Btn_Back.Visibility = Windows.Visibility.Visible
-                ' The last step saves with True, the same path the send button takes after its
-                ' licence and credit checks.
-                If Record_Save_Check() Then Record_Save(True)
+                ' The last step sends through Btn_Send_Click, behind its licence and credit checks.
+                Btn_Send_Click(sender, e)
 
 
         End Select
