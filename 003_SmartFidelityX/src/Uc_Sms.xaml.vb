@@ -23,6 +23,8 @@ Public Class Uc_Sms
 
     Public Sub Chiudi()
 
+        Colonne_Save(Liv_Sms)
+
     End Sub
 #End Region
 

@@ -78,6 +78,7 @@ Public Class HomeWindow
         If Not Uc_Cli Is Nothing Then Uc_Cli.Chiudi()
         If Not Uc_Rep Is Nothing Then Uc_Rep.Chiudi()
         If Not Uc_Usr Is Nothing Then Uc_Usr.Chiudi()
+        If Not Uc_Sms Is Nothing Then Uc_Sms.Chiudi()
         If Not Uc_Mai Is Nothing Then Uc_Mai.Chiudi()
         If Not Uc_Ass Is Nothing Then Uc_Ass.Chiudi()
         My.Application.Ini_Save()
