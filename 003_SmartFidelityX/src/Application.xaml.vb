@@ -202,12 +202,15 @@ Partial Public Class Application : Inherits System.Windows.Application
 
                 cn_acc.Close()
 
-            Case Database.DbTipoEnum.SqlServer
+            Case Database.DbTipoEnum.SqlServer, Database.DbTipoEnum.MySql
 
-                Dim cn_sql As SqlConnection = Database.SqlServer.Apri_Connessione
-                Dim cmd_sql As SqlCommand = New SqlCommand("SELECT id, nome FROM db_utenti WHERE onoff = 1 " _
-                              & "ORDER BY nome ", cn_sql)
-                Dim dr_sql As SqlDataReader = cmd_sql.ExecuteReader
+                ' MySQL users are read the same way, through its own connection.
+                Dim cn_sql As System.Data.IDbConnection
+                If Db_Tip = Database.DbTipoEnum.MySql Then cn_sql = Database.MySql.Apri_Connessione Else cn_sql = Database.SqlServer.Apri_Connessione
+                Dim cmd_sql As System.Data.IDbCommand = cn_sql.CreateCommand()
+                cmd_sql.CommandText = "SELECT id, nome FROM db_utenti WHERE onoff = 1 " _
+                              & "ORDER BY nome "
+                Dim dr_sql As System.Data.IDataReader = cmd_sql.ExecuteReader
                 Dim str_utenti() As String
                 Do While dr_sql.Read()
 
@@ -217,21 +220,6 @@ Partial Public Class Application : Inherits System.Windows.Application
                 Loop
                 dr_sql.Close()
                 cn_sql.Close()
-
-            Case Database.DbTipoEnum.MySql
-                Dim cn_mys As MySqlConnection = Database.MySql.Apri_Connessione
-                Dim cmd_mys As New MySqlCommand("SELECT id, nome FROM db_utenti WHERE onoff = 1 " _
-                              & "ORDER BY nome ", cn_mys)
-                Dim dr_mys As MySqlDataReader = cmd_mys.ExecuteReader
-                Dim str_utenti() As String
-                Do While dr_mys.Read()
-
-                    str_utenti = {dr_mys("id"), dr_mys("nome")}
-                    Opz_Utenti.Add(str_utenti)
-
-                Loop
-                dr_mys.Close()
-                cn_mys.Close()
 
 
         End Select

@@ -65,8 +65,14 @@ Public Class Sync
                 Loop
                 ' Closed before the updates below, which run on the same connection.
                 dr_sqlserver.Close()
-            Case Database.DbTipoEnum.ACCESS
-                Dim dr_access As OleDbDataReader = New OleDbCommand("SELECT * FROM db_mov WHERE sync_tx = '' ORDER BY id", cns_access).ExecuteReader
+            Case Database.DbTipoEnum.ACCESS, Database.DbTipoEnum.MySql
+                ' MySQL rows are read the same way, through its own reader.
+                Dim dr_access As System.Data.IDataReader
+                If My.Application.Db_Tip = Database.DbTipoEnum.MySql Then
+                    dr_access = New MySqlCommand("SELECT * FROM db_mov WHERE sync_tx = '' ORDER BY id", cns_mysql).ExecuteReader
+                Else
+                    dr_access = New OleDbCommand("SELECT * FROM db_mov WHERE sync_tx = '' ORDER BY id", cns_access).ExecuteReader
+                End If
                 Do While dr_access.Read()
                     With writer
                         .WriteStartElement("record")
@@ -88,29 +94,6 @@ Public Class Sync
                     End With
                 Loop
                 dr_access.Close()
-            Case Database.DbTipoEnum.MySql
-                Dim dr_mysql As MySqlDataReader = New MySqlCommand("SELECT * FROM db_mov WHERE sync_tx = '' ORDER BY id", cns_mysql).ExecuteReader
-                Do While dr_mysql.Read()
-                    With writer
-                        .WriteStartElement("record")
-                        .WriteElementString("sof", My.Application.SoftwareId)
-                        .WriteElementString("ese", My.Application.Lic_EseId)
-                        .WriteElementString("cir", My.Application.Lic_Cir)
-                        .WriteElementString("lic", My.Application.Lic_Id)
-                        .WriteElementString("rec_id", dr_mysql("id"))
-                        .WriteElementString("tipo", dr_mysql("tipo"))
-                        .WriteElementString("dataora", dr_mysql("dataora"))
-                        .WriteElementString("card_id", dr_mysql("card_id"))
-                        .WriteElementString("cliente_id", dr_mysql("cliente_id"))
-                        .WriteElementString("utente_id", dr_mysql("utente_id"))
-                        .WriteElementString("punti", dr_mysql("punti"))
-                        .WriteElementString("credito", dr_mysql("credito"))
-                        .WriteElementString("descrizione", dr_mysql("descrizione"))
-                        .WriteElementString("onoff", dr_mysql("onoff"))
-                        .WriteEndElement()
-                    End With
-                Loop
-                dr_mysql.Close()
         End Select
 
         With writer
@@ -219,8 +202,14 @@ Public Class Sync
                 Loop
                 ' Closed before the updates, which run on the same connection.
                 dr_sqlserver.Close()
-            Case Database.DbTipoEnum.ACCESS
-                Dim dr_access As OleDbDataReader = New OleDbCommand("SELECT * FROM db_clienti WHERE sync_tx = '' ORDER BY id", cns_access).ExecuteReader
+            Case Database.DbTipoEnum.ACCESS, Database.DbTipoEnum.MySql
+                ' MySQL rows are read the same way, through its own reader.
+                Dim dr_access As System.Data.IDataReader
+                If My.Application.Db_Tip = Database.DbTipoEnum.MySql Then
+                    dr_access = New MySqlCommand("SELECT * FROM db_clienti WHERE sync_tx = '' ORDER BY id", cns_mysql).ExecuteReader
+                Else
+                    dr_access = New OleDbCommand("SELECT * FROM db_clienti WHERE sync_tx = '' ORDER BY id", cns_access).ExecuteReader
+                End If
                 Do While dr_access.Read()
                     With writer
                         .WriteStartElement("record")
@@ -240,27 +229,6 @@ Public Class Sync
                     End With
                 Loop
                 dr_access.Close()
-            Case Database.DbTipoEnum.MySql
-                Dim dr_mysql As MySqlDataReader = New MySqlCommand("SELECT * FROM db_clienti WHERE sync_tx = '' ORDER BY id", cns_mysql).ExecuteReader
-                Do While dr_mysql.Read()
-                    With writer
-                        .WriteStartElement("record")
-                        .WriteElementString("sof", My.Application.SoftwareId)
-                        .WriteElementString("ese", My.Application.Lic_EseId)
-                        .WriteElementString("cir", My.Application.Lic_Cir)
-                        .WriteElementString("lic", My.Application.Lic_Id)
-                        .WriteElementString("rec_id", dr_mysql("id"))
-                        .WriteElementString("punti", dr_mysql("punti"))
-                        .WriteElementString("credito", dr_mysql("credito"))
-                        .WriteElementString("scadenza", dr_mysql("scadenza"))
-                        .WriteElementString("data_reg", dr_mysql("data_reg"))
-                        .WriteElementString("data_mov", dr_mysql("data_mov"))
-                        .WriteElementString("data_can", dr_mysql("data_can"))
-                        .WriteElementString("onoff", dr_mysql("onoff"))
-                        .WriteEndElement()
-                    End With
-                Loop
-                dr_mysql.Close()
         End Select
 
         With writer

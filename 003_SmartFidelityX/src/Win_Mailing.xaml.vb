@@ -136,35 +136,9 @@ Partial Public Class MailingListWindow
                 ' The connection is closed only after both readers are done with it.
                 If Not OleDbConnect Is Nothing Then OleDbConnect.Close()
 
-            Case DbTipoEnum.MySql
-                Dim MySqlConnect As MySqlConnection = SmartFidelityX.Database.MySql.Apri_Connessione
-                Dim MySqlRead As MySqlDataReader = New MySqlCommand(strSql, MySqlConnect).ExecuteReader
-                While MySqlRead.Read
-                    Co_Gru.Items.Add(MySqlRead("ragsociale"))
-                End While
-                MySqlRead.Close()
-                strSql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
-                MySqlRead = New MySqlCommand(strSql, MySqlConnect).ExecuteReader
-                While MySqlRead.Read
-                    Co_Res.Items.Add(MySqlRead("citta"))
-                End While
-                MySqlRead.Close()
-                If Not MySqlConnect Is Nothing Then MySqlConnect.Close()
-
-            Case DbTipoEnum.MsSql
-                Dim SqlConnect As SqlConnection = SmartFidelityX.Database.SqlServer.Apri_Connessione
-                Dim SqlRead As SqlDataReader = New SqlCommand(strSql, SqlConnect).ExecuteReader
-                While SqlRead.Read
-                    Co_Gru.Items.Add(SqlRead("ragsociale"))
-                End While
-                SqlRead.Close()
-                strSql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
-                SqlRead = New SqlCommand(strSql, SqlConnect).ExecuteReader
-                While SqlRead.Read
-                    Co_Res.Items.Add(SqlRead("citta"))
-                End While
-                SqlRead.Close()
-                If Not SqlConnect Is Nothing Then SqlConnect.Close()
+            Case DbTipoEnum.MySql, DbTipoEnum.MsSql
+                Base.Archivio(strSql, Co_Gru, False, "")
+                Base.Archivio("SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta", Co_Res, False, "")
         End Select
 
         ' Seleziona se Filtro nullo

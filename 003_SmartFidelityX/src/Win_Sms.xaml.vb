@@ -109,35 +109,9 @@ Partial Public Class SmsWindow
                 Rs.Close()
                 If Cn IsNot Nothing Then Cn.Close()
 
-            Case 4
-                Dim Cn As MySqlConnection = Database.MySql.Apri_Connessione
-                Dim Rs As MySqlDataReader = New MySqlCommand(Sql, Cn).ExecuteReader
-                While Rs.Read
-                    GroupCombo.Items.Add(Rs("ragsociale"))
-                End While
-                Rs.Close()
-                Sql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
-                Rs = New MySqlCommand(Sql, Cn).ExecuteReader
-                While Rs.Read
-                    Co_Res.Items.Add(Rs("citta"))
-                End While
-                Rs.Close()
-                If Cn IsNot Nothing Then Cn.Close()
-
-            Case 2
-                Dim Cn As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
-                Dim Rs As SqlClient.SqlDataReader = New SqlClient.SqlCommand(Sql, Cn).ExecuteReader
-                While Rs.Read
-                    GroupCombo.Items.Add(Rs("ragsociale"))
-                End While
-                Rs.Close()
-                Sql = "SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta"
-                Rs = New SqlClient.SqlCommand(Sql, Cn).ExecuteReader
-                While Rs.Read
-                    Co_Res.Items.Add(Rs("citta"))
-                End While
-                Rs.Close()
-                If Cn IsNot Nothing Then Cn.Close()
+            Case 4, 2
+                Base.Archivio(Sql, GroupCombo, False, "")
+                Base.Archivio("SELECT citta FROM db_clienti WHERE citta<>'' GROUP BY citta  ORDER BY citta", Co_Res, False, "")
         End Select
         GroupCombo.SelectedIndex = 0
         Co_Res.SelectedIndex = 0
