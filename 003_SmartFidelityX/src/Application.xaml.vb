@@ -659,8 +659,7 @@ Partial Public Class Application : Inherits System.Windows.Application
                     End If
 
                 Case Database.DbTipoEnum.MySql
-                    Dim cn_myql As MySqlConnection = Database.MySql.Apri_Connessione()
-                    cn_myql.Close()
+                    Bck_MySql(Bak_Dir & Db_Nam & ".sql")
 
                 Case Database.DbTipoEnum.MdbAccess
 
@@ -802,10 +801,12 @@ Partial Public Class Application : Inherits System.Windows.Application
                     End If
 
                 Case Database.DbTipoEnum.MySql
-
-                    Dim cn_myql As MySqlConnection = Database.MySql.Apri_Connessione()
-
-                    cn_myql.Close()
+                    Dim TempDir As String = Mid(Base.Path(), 1, 3) & "Fidelity_Temp"
+                    IO.Directory.CreateDirectory(TempDir)
+                    Bck_MySql(TempDir & "\" & Db_Nam & ".sql")
+                    My.Application.bck_ftp(FTP_BCK.folder_master, "backup", "", "", "")
+                    My.Application.bck_ftp(FTP_BCK.folder_sub, "backup", Format(Now, "yyyy MM dd"), "", "")
+                    My.Application.bck_ftp(FTP_BCK.upload_file, "backup", Format(Now, "yyyy MM dd"), TempDir & "\" & Db_Nam & ".sql", Db_Nam & ".sql")
 
                 Case Database.DbTipoEnum.MdbAccess
                     My.Application.bck_ftp(FTP_BCK.folder_master, "backup", "", "", "")
@@ -835,6 +836,21 @@ Partial Public Class Application : Inherits System.Windows.Application
         End If
         Return True
     End Function
+
+    ''' <summary>
+    ''' Writes the whole MySQL database (tables and rows) to file as SQL, through MySqlBackup.
+    ''' </summary>
+    Sub Bck_MySql(ByVal file As String)
+        Try
+            Using cn_dump As New MySqlConnector.MySqlConnection(Db_Con), cmd_dump As New MySqlConnector.MySqlCommand()
+                cn_dump.Open()
+                cmd_dump.Connection = cn_dump
+                Call New MySqlConnector.MySqlBackup(cmd_dump).ExportToFile(file)
+            End Using
+        Catch ex As Exception
+            MessageBox.Show("Errore durante il backup del database." & Chr(13) & Chr(10) & ex.Message)
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Server and credentials are reread from Opz_Backup 9 to 11 on every call. Any exception
