@@ -152,25 +152,25 @@ Public Class Base
             Case DbTipoEnum.SqlServer
                 Dim obj_cmd As New SqlClient.SqlCommand("SELECT COUNT(*) FROM db_opzioni WHERE nome = '" + Replace(nome, "'", "''") + "' ", ogg_sql)
                 If Convert.ToInt32(obj_cmd.ExecuteScalar) <= 0 Then
-                    Db_Command("INSERT INTO db_opzioni (sync_id, sync_tx, nome, valore) VALUES (0, '', '" + Replace(nome, "'", "''") + "', '" + Replace(valore, "'", "''") + "')", ogg_sql, ogg_ole, ogg_mys)
+                    If Not Db_Command("INSERT INTO db_opzioni (sync_id, sync_tx, nome, valore) VALUES (0, '', '" + Replace(nome, "'", "''") + "', '" + Replace(valore, "'", "''") + "')", ogg_sql, ogg_ole, ogg_mys) Then Throw New ApplicationException("db_opzioni: " + nome)
                 Else
-                    Db_Command("UPDATE db_opzioni SET valore = '" + Replace(valore, "'", "''") + "' WHERE nome = '" + Replace(nome, "'", "''") + "'", ogg_sql, ogg_ole, ogg_mys)
+                    If Not Db_Command("UPDATE db_opzioni SET valore = '" + Replace(valore, "'", "''") + "' WHERE nome = '" + Replace(nome, "'", "''") + "'", ogg_sql, ogg_ole, ogg_mys) Then Throw New ApplicationException("db_opzioni: " + nome)
                 End If
 
             Case DbTipoEnum.MySql
                 Dim obj_cmd As New MySqlClient.MySqlCommand("SELECT COUNT(*) FROM db_opzioni WHERE nome = '" + Replace(Replace(nome, "\", "\\"), "'", "\\\\") + "' ", ogg_mys)
                 If Convert.ToInt32(obj_cmd.ExecuteScalar) <= 0 Then
-                    Db_Command("INSERT INTO db_opzioni (sync_id, sync_tx, nome, valore) VALUES (0, '', '" + Replace(Replace(nome, "\", "\\"), "'", "\\\\") + "', '" + Replace(Replace(valore, "\", "\\"), "'", "\\\\") + "')", ogg_sql, ogg_ole, ogg_mys)
+                    If Not Db_Command("INSERT INTO db_opzioni (sync_id, sync_tx, nome, valore) VALUES (0, '', '" + Replace(Replace(nome, "\", "\\"), "'", "\\\\") + "', '" + Replace(Replace(valore, "\", "\\"), "'", "\\\\") + "')", ogg_sql, ogg_ole, ogg_mys) Then Throw New ApplicationException("db_opzioni: " + nome)
                 Else
-                    Db_Command("UPDATE db_opzioni SET valore = '" + Replace(Replace(valore, "\", "\\"), "'", "\\\\") + "' WHERE nome = '" + Replace(Replace(nome, "\", "\\"), "'", "\\\\") + "'", ogg_sql, ogg_ole, ogg_mys)
+                    If Not Db_Command("UPDATE db_opzioni SET valore = '" + Replace(Replace(valore, "\", "\\"), "'", "\\\\") + "' WHERE nome = '" + Replace(Replace(nome, "\", "\\"), "'", "\\\\") + "'", ogg_sql, ogg_ole, ogg_mys) Then Throw New ApplicationException("db_opzioni: " + nome)
                 End If
 
             Case DbTipoEnum.MdbAccess
                 Dim obj_cmd As New OleDb.OleDbCommand("SELECT COUNT(*) FROM db_opzioni WHERE nome = '" + Replace(nome, "'", "''") + "' ", ogg_ole)
                 If Convert.ToInt32(obj_cmd.ExecuteScalar) <= 0 Then
-                    Db_Command("INSERT INTO db_opzioni (sync_id, sync_tx, nome, valore) VALUES (0, '', '" + Replace(nome, "'", "''") + "', '" + Replace(valore, "'", "''") + "')", ogg_sql, ogg_ole, ogg_mys)
+                    If Not Db_Command("INSERT INTO db_opzioni (sync_id, sync_tx, nome, valore) VALUES (0, '', '" + Replace(nome, "'", "''") + "', '" + Replace(valore, "'", "''") + "')", ogg_sql, ogg_ole, ogg_mys) Then Throw New ApplicationException("db_opzioni: " + nome)
                 Else
-                    Db_Command("UPDATE db_opzioni SET valore = '" + Replace(valore, "'", "''") + "' WHERE nome = '" + Replace(nome, "'", "''") + "'", ogg_sql, ogg_ole, ogg_mys)
+                    If Not Db_Command("UPDATE db_opzioni SET valore = '" + Replace(valore, "'", "''") + "' WHERE nome = '" + Replace(nome, "'", "''") + "'", ogg_sql, ogg_ole, ogg_mys) Then Throw New ApplicationException("db_opzioni: " + nome)
                 End If
 
         End Select
@@ -183,7 +183,8 @@ Public Class Base
 
         If filtro.Trim > "" Then
             If Mid(filtro, 1, 1) = "'" Then ' match esatto
-                filtro = Mid(filtro, 2, filtro.Length - 2)
+                filtro = Mid(filtro, 2)
+                If filtro.EndsWith("'") Then filtro = Mid(filtro, 1, filtro.Length - 1)
                 sb.Append(" AND (" + campo + " = '" + Sql_Testo(filtro) + "') ")
             ElseIf InStr(filtro, "+") > 0 Then ' più parole "or" sulla stessa colonna
 

@@ -154,6 +154,7 @@ Public Class ZalneBexTests
     Public Sub The_WHERE_fragments()
         My.Application.Db_Tip = Database.DbTipoEnum.MySql
         Assert.Equal(" AND (citta = 'l''a\\b') ", Base.Query_Multi("'l'a\b'", "citta"))
+        Assert.Equal(" AND (citta = '') ", Base.Query_Multi("'", "citta"))
         Assert.Equal(" AND ( citta = 'Roma'  OR  citta = 'Milano' ) ", Base.Query_Multi("Roma+Milano", "citta"))
         Assert.Equal(" AND (citta LIKE '%Rom%') ", Base.Query_Multi("Rom", "citta"))
         Assert.Equal(" AND nasc <= '" & Format(Today.AddYears(-18), "yyyyMMdd") & "'  AND nasc >= '" & Format(Today.AddYears(-26), "yyyyMMdd") & "' ",
