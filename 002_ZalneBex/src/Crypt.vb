@@ -45,7 +45,7 @@ Public Class Crypt
 
         txt = StripNullCharacters(txt)
 
-        plainText = System.Text.Encoding.ASCII.GetBytes(txt.ToCharArray)
+        plainText = System.Text.Encoding.UTF8.GetBytes(txt.ToCharArray)
         pLen = Len(strKEY)
         If pLen >= 32 Then
             strKEY = Left(strKEY, 32)
@@ -113,7 +113,7 @@ Public Class Crypt
         memoryStream.Close()
         cryptoStream.Close()
 
-        plainTextStr = System.Text.Encoding.ASCII.GetString(plainText)
+        plainTextStr = System.Text.Encoding.UTF8.GetString(plainText)
 
         Return StripNullCharacters(plainTextStr)
     End Function
@@ -126,7 +126,7 @@ Public Class Crypt
         strStringWithOutNulls = vstrStringWithNulls
         Try
             Do While intPosition > 0
-                intPosition = InStr(intPosition, vstrStringWithNulls, vbNullChar)
+                intPosition = InStr(intPosition, strStringWithOutNulls, vbNullChar)
                 If intPosition > 0 Then
                     strStringWithOutNulls = Left(strStringWithOutNulls, intPosition - 1) _
                       & Right(strStringWithOutNulls, Len(strStringWithOutNulls) - intPosition)

@@ -195,6 +195,7 @@ Public Class ZalneBexTests
         Dim cifrato = Crypt.EncryptString128Bit("Mario Rossi", Crypt.byt_pwd)
         Assert.NotEqual("Mario Rossi", cifrato)
         Assert.Equal("Mario Rossi", Crypt.DecryptString128Bit(cifrato, Crypt.byt_pwd))
+        Assert.Equal("Niccolò Rossi", Crypt.DecryptString128Bit(Crypt.EncryptString128Bit("Niccolò Rossi", Crypt.byt_pwd), Crypt.byt_pwd))
     End Sub
 
 End Class
