@@ -116,7 +116,7 @@ Public Class db_clienti
             Azioni.Rec_Find(Tabella_Type, Me, Tabella_Nome, " WHERE id = " & CStr(recid), ogg_sql, ogg_ole, ogg_mys)
         Else
             If card > "" Then
-                Me.Codice = card
+                Me.Card_Tx = card
                 Azioni.Rec_Find(Tabella_Type, Me, Tabella_Nome, " WHERE card_tx = '" & Replace(card, "'", "''") & "'", ogg_sql, ogg_ole, ogg_mys)
             End If
             If codice > "" Then
