@@ -357,11 +357,11 @@ Partial Public Class Application : Inherits System.Windows.Application
                                                         ' pairwise. These lists are appended to here, never
                                                         ' cleared.
                                                         Win_Nome.Add(docRead.Name)
-                                                        docRead.Read()
+                                                        If Not docRead.IsEmptyElement Then docRead.Read()
                                                         Win_Valore.Add(docRead.Value)
                                                     Case "Liv_" ' colonne
                                                         Col_Nome.Add(docRead.Name)
-                                                        docRead.Read()
+                                                        If Not docRead.IsEmptyElement Then docRead.Read()
                                                         Col_Valore.Add(docRead.Value)
                                                 End Select
 
@@ -886,6 +886,7 @@ Partial Public Class Application : Inherits System.Windows.Application
                         reqFTP.Method = System.Net.WebRequestMethods.Ftp.MakeDirectory
 
                         Dim ftpresponse As System.Net.FtpWebResponse = CType(reqFTP.GetResponse(), System.Net.FtpWebResponse)
+                        ftpresponse.Close()
                     End If
                     Return True
                 Case FTP_BCK.folder_sub
@@ -908,6 +909,7 @@ Partial Public Class Application : Inherits System.Windows.Application
                         reqFTP.Method = System.Net.WebRequestMethods.Ftp.MakeDirectory
 
                         Dim ftpresponse As System.Net.FtpWebResponse = CType(reqFTP.GetResponse(), System.Net.FtpWebResponse)
+                        ftpresponse.Close()
                     End If
                     Return True
                 Case FTP_BCK.upload_file
