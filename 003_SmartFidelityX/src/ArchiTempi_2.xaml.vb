@@ -71,6 +71,7 @@ Partial Public Class ClientWindow
         Dim Access_Obj As OleDbConnection = Database.Access.Apri_Connessione
         Dim MySql_Obj As MySqlConnection = Database.MySql.Apri_Connessione
 
+        Try
         Sb.Append("<table cellspacing=""1"" width=""100%"" style=""background-color:#DADFE0;font-family:Arial"">")
 
         ' Toggles between 0 and 1 on each row, so rows alternate #F6F6F6 and #FFFFFF, starting
@@ -159,10 +160,12 @@ Partial Public Class ClientWindow
 
         End Select
 
+        Finally
         'Chiusura connessioni
         If Not Sql_Server_Obj Is Nothing Then Sql_Server_Obj.Close()
         If Not Access_Obj Is Nothing Then Access_Obj.Close()
         If Not MySql_Obj Is Nothing Then MySql_Obj.Close()
+        End Try
 
         Sb.Append("</table>")
         Return Sb.ToString
@@ -411,6 +414,9 @@ Partial Public Class ClientWindow
                         MessageBox.Show("Utente non valido/Host non trovato/Altro errore in fase di invio", "Errore nell'invio della mail", MessageBoxButton.OK, MessageBoxImage.Error)
                     Catch ex As System.Exception
                         MessageBox.Show(ex.Message, "Errore nell'invio della mail", MessageBoxButton.OK, MessageBoxImage.Error)
+                    Finally
+                        Mail.Dispose()
+                        Sc.Dispose()
                     End Try
 
                 End If
