@@ -62,7 +62,7 @@ Public Class Archivi
                     If IsDBNull(dt.DefaultView(i)(campo)) Then
                         Stringa_Output.Append(Chr(9))
                     Else
-                        Stringa_Output.Append(Esporta_Campo(dt.DefaultView(i)(campo) & Chr(9)))
+                        Stringa_Output.Append(Esporta_Campo(dt.DefaultView(i)(campo)) & Chr(9))
                     End If
                 Next
                 Stringa_Output.Append(Chr(13) & Chr(10))
@@ -88,7 +88,7 @@ Public Class Archivi
         Dim SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
         SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
         SaveFileDialog1.Filter = "File Excel|*.xls"
-        SaveFileDialog1.FileName = nome & "."
+        SaveFileDialog1.FileName = nome
         If SaveFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Dim Stringa_Output As New System.Text.StringBuilder
             Dim Grd As GridView = lv.View
