@@ -80,6 +80,9 @@ Public Class Check
         ' Both branches mark all three combos, because the check cannot tell which part is wrong.
         Try
             If IsDate(d) Then
+                gg.Tag = ""
+                mm.Tag = ""
+                yy.Tag = ""
                 Return True
             Else
                 gg.Tag = "er"
@@ -255,7 +258,7 @@ Public Class Check
                 tbox.Tag = "er"
             End If
         End If
-        If tbox.Tag = "er" Or tbox.Tag = "er2" Then
+        If tbox.Tag = "er" Or tbox.Tag = "er1" Or tbox.Tag = "er2" Then
             MessageBox.Show("Non è stato compilato il campo obbligatorio " + nome.ToUpper + ".", "Errore Compilazione", MessageBoxButton.OK, MessageBoxImage.Error)
             tbox.Focus()
             tbox.SelectAll()
@@ -276,7 +279,7 @@ Public Class Check
                 tbox.Tag = "er"
             End If
         End If
-        If tbox.Tag = "er" Or tbox.Tag = "er2" Then
+        If tbox.Tag = "er" Or tbox.Tag = "er1" Or tbox.Tag = "er2" Then
             MessageBox.Show("Il campo " + nome.ToUpper + " deve essere maggiore di ", "Errore Compilazione", MessageBoxButton.OK, MessageBoxImage.Error)
             tbox.Focus()
             tbox.SelectAll()
@@ -305,16 +308,19 @@ Public Class Check
                 Dim Conn As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
                 Dim dbro As OleDb.OleDbConnection = Database.Access.Apri_Connessione
                 Dim Connn As MySql.Data.MySqlClient.MySqlConnection = Database.MySql.Apri_Connessione
+                Try
                 ' Doubling single quotes keeps a quote in the typed id inside the SQL string
                 ' literal. For example, o'neil becomes 'o''neil'.
                 If Database.Azioni.Rec_Num("db_utenti", "WHERE id <> " & recid & " AND uid = '" & Replace(tbox.Text.Trim, "'", "''") & "'", Conn, dbro, Connn) > 0 Then
                     tbox.Tag = "er3"
                 End If
+                Finally
                 ' Any of the three connections may be Nothing, so only the ones that were opened
                 ' get closed.
                 If Not Conn Is Nothing Then Conn.Close()
                 If Not dbro Is Nothing Then dbro.Close()
                 If Not Connn Is Nothing Then Connn.Close()
+                End Try
             End If
         End If
         ' The detailed codes select the message. The Tag is then set back to plain "er" so every
@@ -464,12 +470,15 @@ Public Class Check
         Dim SqlServerCn As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
         Dim AccessCn As OleDb.OleDbConnection = Database.Access.Apri_Connessione
         Dim MySqlCn As MySql.Data.MySqlClient.MySqlConnection = Database.MySql.Apri_Connessione
+        Try
         If Database.Azioni.Rec_Num("db_clienti", "WHERE Codice='" & Replace(code, "'", "''") & "'", SqlServerCn, AccessCn, MySqlCn) > 0 Then barcode = False
+        Finally
         ' The connections are closed before the message box, so none stays open while the dialog
         ' waits.
         If Not SqlServerCn Is Nothing Then SqlServerCn.Close()
         If Not AccessCn Is Nothing Then AccessCn.Close()
         If Not MySqlCn Is Nothing Then MySqlCn.Close()
+        End Try
 
 
         If barcode = False Then MessageBox.Show("Errore, il BARCODE inserito risulta giù in uso", "Errore", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -489,7 +498,7 @@ Public Class Check
                 Return False
             End If
         Else
-
+            Return tbox.Text.Trim = "" OrElse IsNumeric(tbox.Text.Trim)
         End If
     End Function
 End Class
