@@ -127,7 +127,7 @@ Partial Public Class ClientWindow
 
         ' Data_Nasc is stored as yyyyMMdd, so "19801225" shows as "25/12/1980". Record_Save writes
         ' it back in the same layout.
-        Data1.Text = Mid(d.Data_Nasc, 7, 2) & "/" & (Mid(d.Data_Nasc, 5, 2) & "/" & (Mid(d.Data_Nasc, 1, 4)))
+        If d.Data_Nasc > "" Then Data1.Text = Mid(d.Data_Nasc, 7, 2) & "/" & (Mid(d.Data_Nasc, 5, 2) & "/" & (Mid(d.Data_Nasc, 1, 4))) Else Data1.Text = ""
         T_CFi.Text = d.Cf
         T_Ind.Text = d.Indirizzo
         T_Civ.Text = d.Civico
@@ -620,6 +620,8 @@ Partial Public Class ClientWindow
         Dim cn_sql As SqlConnection = Database.SqlServer.Apri_Connessione()
         Dim cn_acc As OleDbConnection = Database.Access.Apri_Connessione()
         Dim cn_mys As MySqlConnection = Database.MySql.Apri_Connessione()
+        Dim Dg_Clienti As db_clienti
+        Try
 
         'verifica gruppo
         Dim id_g = 0
@@ -638,7 +640,7 @@ Partial Public Class ClientWindow
         End If
 
         'decarica dati windows in class
-        Dim Dg_Clienti As New db_clienti
+        Dg_Clienti = New db_clienti
 
         'se modifica carica Record
         If RecId > 0 Then
@@ -761,10 +763,12 @@ Partial Public Class ClientWindow
         ' e.g. D'Angelo becomes D''Angelo.
         Db_Command("UPDATE db_mov SET cliente_tx = '" & Replace(Dg_Clienti.Cognome & " " & Dg_Clienti.Nome, "'", "''") & "' WHERE cliente_id = " & Dg_Clienti.Id, cn_sql, cn_acc, cn_mys)
 
+        Finally
         'chiude cn
         If cn_sql IsNot Nothing Then cn_sql.Close()
         If cn_acc IsNot Nothing Then cn_acc.Close()
         If cn_mys IsNot Nothing Then cn_mys.Close()
+        End Try
 
 
         'reset variabile on modify
