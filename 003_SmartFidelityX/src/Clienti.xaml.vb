@@ -53,12 +53,15 @@ Partial Public Class ClientWindow
                     cl.Gruppi = Me.Tag
                     ' The record is written to the database before the connections close and
                     ' before the SMS is sent.
-                    cl.Rec_Add(con_str_srv, con_str_ace, con_str_msq)
+                    Try
+                        cl.Rec_Add(con_str_srv, con_str_ace, con_str_msq)
 
 
-                    If Not con_str_srv Is Nothing Then con_str_srv.Close()
-                    If Not con_str_ace Is Nothing Then con_str_ace.Close()
-                    If Not con_str_msq Is Nothing Then con_str_msq.Close()
+                    Finally
+                        If Not con_str_srv Is Nothing Then con_str_srv.Close()
+                        If Not con_str_ace Is Nothing Then con_str_ace.Close()
+                        If Not con_str_msq Is Nothing Then con_str_msq.Close()
+                    End Try
 
                     ' This tells the web service that one SMS was used, sending the software id,
                     ' licence code and MAC address. The reply is split on tab characters.
@@ -100,7 +103,7 @@ Partial Public Class ClientWindow
         Btn_PriPri.Visibility = Visibility.Collapsed
         Btn_PriMai.Visibility = Visibility.Collapsed
         Btn_Sc.Visibility = Visibility.Collapsed
-        AmcAdd.Visibility = Visibility.Visible
+        AmcAdd.Visibility = Visibility.Collapsed
         AmcDel.Visibility = Visibility.Collapsed
 
         Btn_SSms_Send.Visibility = Visibility.Collapsed
