@@ -58,10 +58,10 @@ Public Class ConvElraren : Implements IValueConverter
             ElseIf stParameter = "comp_day" Then
                 Dim stValue As String : stValue = value
                 If stValue > "" Then
-                    Dim datanascita As New Date(Now.Year, 0 + Mid(stValue, 5, 2), 0 + Mid(stValue, 7, 2))
-                    ' Day difference counts calendar-day boundaries, so the time of day of Now is
+                    Dim datanascita As New Date(Now.Year, 0 + Mid(stValue, 5, 2), Math.Min(0 + Mid(stValue, 7, 2), Date.DaysInMonth(Now.Year, 0 + Mid(stValue, 5, 2))))
+                    ' Day difference is taken against Today, so the time of day is
                     ' ignored and 0 means the same date.
-                    If DateDiff(DateInterval.Day, datanascita, Now) = 0 Then
+                    If DateDiff(DateInterval.Day, datanascita, Today) = 0 Then
                         Return "Oggi"
                     Else
                         ' Weekday name comes from the current culture's "dddd" format, with only
