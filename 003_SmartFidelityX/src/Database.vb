@@ -187,6 +187,7 @@ Public Class Database
                     comm.ExecuteNonQuery()
                 Catch ex2 As Exception
                     MessageBox.Show("Errore durante la creazione del nuovo Database." & vbNewLine & ex2.Message, "Errore Database", MessageBoxButton.OK, MessageBoxImage.Error)
+                    cnnn.Close()
                     Return DbTestEnum.Create
                 End Try
                 cnnn.Close()
@@ -198,6 +199,7 @@ Public Class Database
                 ' Versioni Tabella
                 If Tabelle_Versioni(n_tab) > "" Then
                     Dim vConn As SqlClient.SqlConnection = Apri_Connessione()
+                    Try
                     ' Verifica Versione
                     Dim vCheck_Ver As String = ""
                     Try
@@ -237,7 +239,9 @@ Public Class Database
                         vSq.AppendLine("END")
                         Base.Db_Command(vSq.ToString, vConn, Nothing, Nothing)
                     End If
-                    vConn.Close()
+                    Finally
+                        If vConn IsNot Nothing Then vConn.Close()
+                    End Try
                 End If
             Next
             Return DbTestEnum.Ok
@@ -272,7 +276,7 @@ Public Class Database
                 If Not campo_new Then
                     ' Nuovo Campo
                     Dim Struttura As String = Azioni.Struttura(tabella_campi)
-                    Dim Strutt_New As String = Mid(Struttura, InStr(Struttura, Ris(0).ToLower, CompareMethod.Text))
+                    Dim Strutt_New As String = Mid(Struttura, InStr(", " & Struttura, ", " & Ris(0).ToLower & " ", CompareMethod.Text))
                     If InStr(Strutt_New, ",", CompareMethod.Text) > 0 Then Strutt_New = Mid(Strutt_New, 1, InStr(Strutt_New, ",", CompareMethod.Text) - 1)
                     Dim comm_new As New SqlClient.SqlCommand("ALTER TABLE " & tabella & " ADD " & Strutt_New & "", ogg_sql)
                     comm_new.ExecuteNonQuery()
@@ -432,7 +436,7 @@ Public Class Database
                 If Not campo_new Then
                     ' Nuovo Campo
                     Dim Struttura As String = Azioni.Struttura(tabella_campi)
-                    Dim Strutt_New As String = Mid(Struttura, InStr(Struttura, Ris(0).ToLower, CompareMethod.Text))
+                    Dim Strutt_New As String = Mid(Struttura, InStr(", " & Struttura, ", " & Ris(0).ToLower & " ", CompareMethod.Text))
                     If InStr(Strutt_New, ",", CompareMethod.Text) > 0 Then Strutt_New = Mid(Strutt_New, 1, InStr(Strutt_New, ",", CompareMethod.Text) - 1)
                     Dim comm_new As New MySqlClient.MySqlCommand("ALTER TABLE " & tabella & " ADD " & Strutt_New & "", ogg_mys)
                     comm_new.ExecuteNonQuery()
@@ -572,6 +576,7 @@ Public Class Database
             For n_tab As Integer = 0 To Tabelle_Nomi.Count - 1
                 If Tabelle_Versioni(n_tab) > "" Then
                     Dim vConn As OleDb.OleDbConnection = Apri_Connessione()
+                    Try
                     ' Verifica Versione
                     Dim vCheck_Ver As String = ""
                     Try
@@ -611,7 +616,9 @@ Public Class Database
                             Base.Db_Command("UPDATE db_opzioni SET valore = '" & Replace(Tabelle_Versioni(n_tab), "'", "''") & "' WHERE nome = '" & Tabelle_Nomi(n_tab) & "'", Nothing, vConn, Nothing)
                         End If
                     End If
-                    vConn.Close()
+                    Finally
+                        If vConn IsNot Nothing Then vConn.Close()
+                    End Try
                 End If
             Next
             Return DbTestEnum.Ok
@@ -648,7 +655,7 @@ Public Class Database
                 If Not campo_new Then
                     ' Nuovo Campo
                     Dim Struttura As String = Azioni.Struttura(tabella_campi)
-                    Dim Strutt_New As String = Mid(Struttura, InStr(Struttura, Ris(0).ToLower, CompareMethod.Text))
+                    Dim Strutt_New As String = Mid(Struttura, InStr(", " & Struttura, ", " & Ris(0).ToLower & " ", CompareMethod.Text))
                     If InStr(Strutt_New, ",", CompareMethod.Text) > 0 Then Strutt_New = Mid(Strutt_New, 1, InStr(Strutt_New, ",", CompareMethod.Text) - 1)
                     Dim comm_new As New OleDb.OleDbCommand("ALTER TABLE " & tabella & " ADD " & Strutt_New & "", ogg_ole)
                     comm_new.ExecuteNonQuery()
