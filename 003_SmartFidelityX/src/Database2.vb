@@ -143,6 +143,8 @@ Public Class Database2
             Reader.Close()
         Catch ex As Exception
             Return False
+        Finally
+            If Reader IsNot Nothing Then Reader.Close()
         End Try
         Return True
     End Function
