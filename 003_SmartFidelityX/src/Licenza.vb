@@ -80,9 +80,11 @@ Public Class Licenza
                 b.AppendLine("Questa e-mail è stata generata da " & sw)
                 b.AppendLine("")
                 b.AppendLine("La password per accedere al Vs account è " & pwd)
-                Dim oggetto As New System.Net.Mail.MailMessage(mail, mail, "Recupero Password " & sw, b.ToString)
-                Dim client As New System.Net.Mail.SmtpClient(smtp)
-                client.Send(oggetto)
+                Using oggetto As New System.Net.Mail.MailMessage(mail, mail, "Recupero Password " & sw, b.ToString)
+                    Using client As New System.Net.Mail.SmtpClient(smtp)
+                        client.Send(oggetto)
+                    End Using
+                End Using
                 Return True
             Catch ex As Exception
                 Return False
