@@ -79,8 +79,8 @@ Partial Public Class Skin_Action
     ''' unchanged, so Btn_Nor_Click does not undo it.
     ''' </summary>
     Private Sub Btn_Max_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Window.GetWindow(DirectCast(sender, DependencyObject)).Left = 0
-        Window.GetWindow(DirectCast(sender, DependencyObject)).Top = 0
+        Window.GetWindow(DirectCast(sender, DependencyObject)).Left = SystemParameters.WorkArea.Left
+        Window.GetWindow(DirectCast(sender, DependencyObject)).Top = SystemParameters.WorkArea.Top
         Window.GetWindow(DirectCast(sender, DependencyObject)).Width = SystemParameters.WorkArea.Width
         Window.GetWindow(DirectCast(sender, DependencyObject)).Height = SystemParameters.WorkArea.Height
     End Sub
