@@ -23,6 +23,7 @@ Public Class Sync
         ' all of them. The closing lines accept any of them being Nothing.
         Dim cns_access As OleDbConnection = Database.Access.Apri_Connessione
         Dim cns_mysql As MySqlConnection = Database.MySql.Apri_Connessione
+        Try
 
         Dim sb As New System.Text.StringBuilder
         Dim sw As New System.IO.StringWriter(sb)
@@ -48,18 +49,18 @@ Public Class Sync
                         .WriteElementString("ese", My.Application.Lic_EseId)
                         .WriteElementString("cir", My.Application.Lic_Cir)
                         .WriteElementString("lic", My.Application.Lic_Id)
-                        ' Each column is converted to String implicitly. A DBNull value throws,
+                        ' Each column is converted to String by Testo, with DBNull sent as empty text,
                         ' and dates and decimals are formatted with the current culture.
-                        .WriteElementString("rec_id", dr_sqlserver("id"))
-                        .WriteElementString("tipo", dr_sqlserver("tipo"))
-                        .WriteElementString("dataora", dr_sqlserver("dataora"))
-                        .WriteElementString("card_id", dr_sqlserver("card_id"))
-                        .WriteElementString("cliente_id", dr_sqlserver("cliente_id"))
-                        .WriteElementString("utente_id", dr_sqlserver("utente_id"))
-                        .WriteElementString("punti", dr_sqlserver("punti"))
-                        .WriteElementString("credito", dr_sqlserver("credito"))
-                        .WriteElementString("descrizione", dr_sqlserver("descrizione"))
-                        .WriteElementString("onoff", dr_sqlserver("onoff"))
+                        .WriteElementString("rec_id", Testo(dr_sqlserver("id")))
+                        .WriteElementString("tipo", Testo(dr_sqlserver("tipo")))
+                        .WriteElementString("dataora", Testo(dr_sqlserver("dataora")))
+                        .WriteElementString("card_id", Testo(dr_sqlserver("card_id")))
+                        .WriteElementString("cliente_id", Testo(dr_sqlserver("cliente_id")))
+                        .WriteElementString("utente_id", Testo(dr_sqlserver("utente_id")))
+                        .WriteElementString("punti", Testo(dr_sqlserver("punti")))
+                        .WriteElementString("credito", Testo(dr_sqlserver("credito")))
+                        .WriteElementString("descrizione", Testo(dr_sqlserver("descrizione")))
+                        .WriteElementString("onoff", Testo(dr_sqlserver("onoff")))
                         .WriteEndElement()
                     End With
                 Loop
@@ -80,16 +81,16 @@ Public Class Sync
                         .WriteElementString("ese", My.Application.Lic_EseId)
                         .WriteElementString("cir", My.Application.Lic_Cir)
                         .WriteElementString("lic", My.Application.Lic_Id)
-                        .WriteElementString("rec_id", dr_access("id"))
-                        .WriteElementString("tipo", dr_access("tipo"))
-                        .WriteElementString("dataora", dr_access("dataora"))
-                        .WriteElementString("card_id", dr_access("card_id"))
-                        .WriteElementString("cliente_id", dr_access("cliente_id"))
-                        .WriteElementString("utente_id", dr_access("utente_id"))
-                        .WriteElementString("punti", dr_access("punti"))
-                        .WriteElementString("credito", dr_access("credito"))
-                        .WriteElementString("descrizione", dr_access("descrizione"))
-                        .WriteElementString("onoff", dr_access("onoff"))
+                        .WriteElementString("rec_id", Testo(dr_access("id")))
+                        .WriteElementString("tipo", Testo(dr_access("tipo")))
+                        .WriteElementString("dataora", Testo(dr_access("dataora")))
+                        .WriteElementString("card_id", Testo(dr_access("card_id")))
+                        .WriteElementString("cliente_id", Testo(dr_access("cliente_id")))
+                        .WriteElementString("utente_id", Testo(dr_access("utente_id")))
+                        .WriteElementString("punti", Testo(dr_access("punti")))
+                        .WriteElementString("credito", Testo(dr_access("credito")))
+                        .WriteElementString("descrizione", Testo(dr_access("descrizione")))
+                        .WriteElementString("onoff", Testo(dr_access("onoff")))
                         .WriteEndElement()
                     End With
                 Loop
@@ -149,10 +150,12 @@ Public Class Sync
             .Close()
         End With
 
+        Finally
         'Chiudo database
         If (Not IsNothing(cns_sqlserver)) Then cns_sqlserver.Close()
         If (Not IsNothing(cns_access)) Then cns_access.Close()
         If (Not IsNothing(cns_mysql)) Then cns_mysql.Close()
+        End Try
 
     End Sub
 
@@ -165,6 +168,7 @@ Public Class Sync
         ' Same flow as SyncMovements, applied to db_clienti with balance and date columns.
         Dim cns_access As OleDbConnection = Database.Access.Apri_Connessione
         Dim cns_mysql As MySqlConnection = Database.MySql.Apri_Connessione
+        Try
 
         Dim sb As New System.Text.StringBuilder
         Dim sw As New System.IO.StringWriter(sb)
@@ -180,7 +184,7 @@ Public Class Sync
         Select Case My.Application.Db_Tip
             Case Database.DbTipoEnum.SQLSERVER
                 ' As above, rows with a NULL sync_tx are never picked up, and every column goes
-                ' through implicit String conversion.
+                ' through String conversion.
                 Dim dr_sqlserver As System.Data.SqlClient.SqlDataReader = New System.Data.SqlClient.SqlCommand("SELECT * FROM db_clienti WHERE sync_tx = '' ORDER BY id", cns_sqlserver).ExecuteReader
                 Do While dr_sqlserver.Read()
                     With writer
@@ -192,10 +196,10 @@ Public Class Sync
                         .WriteElementString("rec_id", dr_sqlserver("id"))
                         .WriteElementString("punti", dr_sqlserver("punti"))
                         .WriteElementString("credito", dr_sqlserver("credito"))
-                        .WriteElementString("scadenza", dr_sqlserver("scadenza"))
-                        .WriteElementString("data_reg", dr_sqlserver("data_reg"))
-                        .WriteElementString("data_mov", dr_sqlserver("data_mov"))
-                        .WriteElementString("data_can", dr_sqlserver("data_can"))
+                        .WriteElementString("scadenza", Testo(dr_sqlserver("scadenza")))
+                        .WriteElementString("data_reg", Testo(dr_sqlserver("data_reg")))
+                        .WriteElementString("data_mov", Testo(dr_sqlserver("data_mov")))
+                        .WriteElementString("data_can", Testo(dr_sqlserver("data_can")))
                         .WriteElementString("onoff", dr_sqlserver("onoff"))
                         .WriteEndElement()
                     End With
@@ -220,10 +224,10 @@ Public Class Sync
                         .WriteElementString("rec_id", dr_access("id"))
                         .WriteElementString("punti", dr_access("punti"))
                         .WriteElementString("credito", dr_access("credito"))
-                        .WriteElementString("scadenza", dr_access("scadenza"))
-                        .WriteElementString("data_reg", dr_access("data_reg"))
-                        .WriteElementString("data_mov", dr_access("data_mov"))
-                        .WriteElementString("data_can", dr_access("data_can"))
+                        .WriteElementString("scadenza", Testo(dr_access("scadenza")))
+                        .WriteElementString("data_reg", Testo(dr_access("data_reg")))
+                        .WriteElementString("data_mov", Testo(dr_access("data_mov")))
+                        .WriteElementString("data_can", Testo(dr_access("data_can")))
                         .WriteElementString("onoff", dr_access("onoff"))
                         .WriteEndElement()
                     End With
@@ -274,12 +278,19 @@ Public Class Sync
             .Close()
         End With
 
+        Finally
         'Chiudo database
         If (Not IsNothing(cns_sqlserver)) Then cns_sqlserver.Close()
         If (Not IsNothing(cns_access)) Then cns_access.Close()
         If (Not IsNothing(cns_mysql)) Then cns_mysql.Close()
+        End Try
 
     End Sub
 
+
+    Private Shared Function Testo(ByVal valore As Object) As String
+        If IsDBNull(valore) Then Return ""
+        Return CStr(valore)
+    End Function
 
 End Class
