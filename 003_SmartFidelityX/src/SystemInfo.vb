@@ -67,7 +67,7 @@ Public Class SystemInfo
                         Return "Windows ME"
                 End Select
             Case Is = 2 '  NT 3.51, NT 4.0, 2000, XP, 2003, Vista
-                ' Any major/minor pair not listed here falls through to "???".
+                ' Any major/minor pair not listed here is reported as "Windows NT major.minor".
                 Select Case (vMajor)
                     Case Is = 3
                         Return "Windows NT 3.51"
@@ -88,6 +88,7 @@ Public Class SystemInfo
                                 Return "Windows Vista"
                         End Select
                 End Select
+                Return "Windows NT " & vMajor & "." & vMinor
             Case Is = 3
                 Return "Windows CE"
         End Select
