@@ -115,11 +115,13 @@ Public Class Uc_Sms
                 Dim cn_ac As OleDb.OleDbConnection = Database.Access.Apri_Connessione
                 Dim cn_my As MySqlConnection = Database.MySql.Apri_Connessione
 
-                Database.Azioni.Rec_Delete("db_sms", Liv_Sms.SelectedItems(0).Row("id"), cn_ss, cn_ac, cn_my)
-
-                If Not cn_ss Is Nothing Then cn_ss.Close()
-                If Not cn_ac Is Nothing Then cn_ac.Close()
-                If Not cn_my Is Nothing Then cn_my.Close()
+                Try
+                    Database.Azioni.Rec_Delete("db_sms", Liv_Sms.SelectedItems(0).Row("id"), cn_ss, cn_ac, cn_my)
+                Finally
+                    If Not cn_ss Is Nothing Then cn_ss.Close()
+                    If Not cn_ac Is Nothing Then cn_ac.Close()
+                    If Not cn_my Is Nothing Then cn_my.Close()
+                End Try
 
             End If
 
