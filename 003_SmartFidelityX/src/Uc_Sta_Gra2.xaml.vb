@@ -256,6 +256,7 @@ Public Class Uc_Sta_Gra2
             ' Grouping also by customer fields gives several rows per Sdata. Archivio_Do sums them
             ' back into one value per day.
             Query = Query & " GROUP BY db_mov.Sdata, db_clienti.sesso,db_clienti.punti,db_clienti.credito,db_clienti.citta,db_clienti.gruppi"
+            Query = Query & " ORDER BY db_mov.Sdata"
 
         Else
             Query = ""
