@@ -41,7 +41,7 @@ Public Class Uc_Utenti
             For k As Integer = 0 To My.Application.Windows.Count - 1
                 ' An existing user window with the same id is brought to the front instead of
                 ' opening a second copy.
-                If My.Application.Windows.Item(k).Name = "Win_Utente" AndAlso CType(My.Application.Windows.Item(k), UserWindow).RecId = Liv_Usr.SelectedItems(0).Row("id") Then
+                If My.Application.Windows.Item(k).Name = "Win_Utente" AndAlso CType(My.Application.Windows.Item(k), UserWindow).RecId = recid Then
                     My.Application.Windows(k).Activate()
                     Exit Sub
                 End If
