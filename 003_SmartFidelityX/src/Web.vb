@@ -32,12 +32,12 @@ Public Class Web
         Dim byteString As String
 
         wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded; charset=""utf-8""")
-        ' ASCII encoding turns any non-ASCII character into "?".
-        bytes = System.Text.Encoding.ASCII.GetBytes(txtpost)
+        ' UTF-8 encoding, matching the charset declared in the header.
+        bytes = System.Text.Encoding.UTF8.GetBytes(txtpost)
 
         Try
             Dim reply As Byte() = wc.UploadData(link, "POST", bytes)
-            byteString = System.Text.Encoding.ASCII.GetString(reply)
+            byteString = System.Text.Encoding.UTF8.GetString(reply)
             Return byteString
         Catch ex As Exception
             Return "err: " + ex.Message
@@ -60,14 +60,17 @@ Public Class Web
 
         ' Counts bytes, not characters: "è" counts as 2.
         request.ContentLength = data.Length
-        Dim ds As Stream = request.GetRequestStream()
-        ds.Write(data, 0, data.Length)
-        ds.Close()
+        Using ds As Stream = request.GetRequestStream()
+            ds.Write(data, 0, data.Length)
+            ds.Close()
+        End Using
 
-        Dim response As WebResponse = request.GetResponse()
-        Dim reader As StreamReader = New StreamReader(response.GetResponseStream())
+        Using response As WebResponse = request.GetResponse()
+            Using reader As StreamReader = New StreamReader(response.GetResponseStream())
 
-        Return reader.ReadToEnd
+                Return reader.ReadToEnd
+            End Using
+        End Using
 
     End Function
 
