@@ -171,12 +171,6 @@ Partial Public Class ClientWindow
                     ogg_cd.OnOff = 1
                     ogg_cd.Rec_Add(ogg_sql, ogg_ole, ogg_mys)
 
-                    ' The card row and the client link are saved before the card is written. If
-                    ' Scrivi fails, the database already shows the client as having this card.
-                    Cli.Card_Id = ogg_cd.Id
-                    Cli.Card_Tx = ""
-                    Cli.Rec_Mod(ogg_sql, ogg_ole, ogg_mys)
-
                     'SCRIVO LE INF DENTRO LA CARTA
                     Dim txt As New System.Text.StringBuilder
                     ' The "ifid01" prefix stays in plain text in front of the encrypted block.
@@ -185,7 +179,13 @@ Partial Public Class ClientWindow
                     ' one is empty.
                     Dim cod As String = My.Application.Lic_EseId & "," & My.Application.Lic_Cir & "," & ogg_cd.Id & "," & Cli.Id & "," & ogg_cd.Data_Att & "," & ogg_cd.Codice & ","
                     txt.Append(Crypt.EncryptString128Bit(cod, Crypt.SecurityCodeBytes))
-                    My.Application.Sc_McCard.Scrivi(My.Application.Sc_Lettore, txt.ToString)
+                    ' The card row is saved before the card is written. The client link is saved
+                    ' only when Scrivi succeeds, so a failed write leaves the client free for a new card.
+                    If Not My.Application.Sc_McCard.Scrivi(My.Application.Sc_Lettore, txt.ToString) Then Return
+
+                    Cli.Card_Id = ogg_cd.Id
+                    Cli.Card_Tx = ""
+                    Cli.Rec_Mod(ogg_sql, ogg_ole, ogg_mys)
 
                     ' Keeps the in-memory copy of the card matching what was just written.
                     My.Application.Sc_Carta_Mem = txt.ToString
@@ -352,17 +352,21 @@ Partial Public Class ClientWindow
         Dim ogg_mys As MySqlConnection = Database.MySql.Apri_Connessione
         ' The client is loaded, then all three connections are closed at once. Sending the mail
         ' needs no database.
-        Dim Cliente As New db_clienti(RecId, ogg_sql, ogg_ole, ogg_mys, "", "")
-        If ogg_sql IsNot Nothing Then ogg_sql.Close()
-        If ogg_ole IsNot Nothing Then ogg_ole.Close()
-        If ogg_mys IsNot Nothing Then ogg_mys.Close()
+        Dim Cliente As db_clienti = Nothing
+        Try
+            Cliente = New db_clienti(RecId, ogg_sql, ogg_ole, ogg_mys, "", "")
+        Finally
+            If ogg_sql IsNot Nothing Then ogg_sql.Close()
+            If ogg_ole IsNot Nothing Then ogg_ole.Close()
+            If ogg_mys IsNot Nothing Then ogg_mys.Close()
+        End Try
         ' "" here also catches Nothing.
         If Cliente.Mail = "" Then
             MessageBox.Show("Errore, Impossibile completare l'invio: EMAIL cliente mancante", "Errore Invio", MessageBoxButton.OK, MessageBoxImage.Error)
             Return False
         End If
 
-        Dim client As New System.Net.Mail.SmtpClient(My.Application.Opz_Mailing(2)) 'MAILSERVER
+        Using client As New System.Net.Mail.SmtpClient(My.Application.Opz_Mailing(2)) 'MAILSERVER
         client.DeliveryMethod = System.Net.Mail.SmtpDeliveryMethod.Network
         client.UseDefaultCredentials = True
         ' A non-empty username switches off the Windows credentials in favour of the stored
@@ -382,7 +386,7 @@ Partial Public Class ClientWindow
             Case 2
         End Select
 
-        Dim message As New System.Net.Mail.MailMessage
+        Using message As New System.Net.Mail.MailMessage
         ' An address that MailAddress rejects throws here, outside the Try, so the caller gets an
         ' exception instead of False.
         message.From = New System.Net.Mail.MailAddress(My.Application.Opz_Mailing(0), My.Application.Opz_Mailing(1)) 'MITTENTE
@@ -398,5 +402,7 @@ Partial Public Class ClientWindow
         Catch 'ERRORE NELL'INVIO DELLA MAIL
             Return False
         End Try
+        End Using
+        End Using
     End Function
 End Class
