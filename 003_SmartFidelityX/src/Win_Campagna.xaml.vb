@@ -282,6 +282,7 @@ Public Class Win_Campagna
         Dim Sql_ As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione()
         Dim kn As db_campagna
 
+        Try
         SqlA = Database.Access.Apri_Connessione()
         SqlS = Database.MySql.Apri_Connessione()
         kn = New db_campagna
@@ -328,9 +329,11 @@ Public Class Win_Campagna
             ' of inserting a duplicate.
             Me.RecId = kn.Rec_Add(Sql_, SqlA, SqlS)
         End If
+        Finally
         If Not Sql_ Is Nothing Then Sql_.Close()
         If Not SqlA Is Nothing Then SqlA.Close()
         If Not SqlS Is Nothing Then SqlS.Close()
+        End Try
 
         ' Refreshes the promotion list in the main window so the saved record shows there.
         My.Application.WinHome.Uc_Opz.Campgna_Archivio()
