@@ -81,16 +81,18 @@ Partial Public Class Win_Cliente_Amico
         Dim ca As New db_clienti(Me.Tag, cn, cn1, cn2, "", "")
 
 
+        Dim ok As Boolean = False
         If ca.Id > 0 Then
             ca.Amico = id
             ca.Rec_Mod(cn, cn1, cn2)
+            ok = True
         End If
 
         If Not cn Is Nothing Then cn.Close()
         If Not cn1 Is Nothing Then cn1.Close()
         If Not cn2 Is Nothing Then cn2.Close()
 
-        Return True
+        Return ok
     End Function
 
     Sub Archivio()
@@ -106,6 +108,7 @@ Partial Public Class Win_Cliente_Amico
         Dim rs2 As MySqlDataReader
         Dim rs1 As OleDbDataReader
 
+        Try
         Select Case My.Application.Db_Tip
             Case Database.DbTipoEnum.SqlServer
 
@@ -140,9 +143,11 @@ Partial Public Class Win_Cliente_Amico
 
         Liv_Cli.DataContext = dt
 
+        Finally
         If Not cn Is Nothing Then cn.Close()
         If Not cn1 Is Nothing Then cn1.Close()
         If Not cn2 Is Nothing Then cn2.Close()
+        End Try
     End Sub
 
     Private Sub Btn_Save_Click(sender As Object, e As RoutedEventArgs)
