@@ -294,6 +294,7 @@ Partial Public Class MailingListWindow
 
                     Case 2
                         ' Start TLS
+                        smtp.EnableSsl = True
 
                 End Select
 
@@ -335,6 +336,9 @@ Partial Public Class MailingListWindow
                     MessageBox.Show("Errore Invio Mail: Utente non valido/Host non trovato/Altro errore in fase di invio", "Test Invio Mail", MessageBoxButton.OK, MessageBoxImage.Error)
                 Catch ex As Exception
                     MessageBox.Show("Errore Invio Mail: " & ex.Message, "Test Invio Mail", MessageBoxButton.OK, MessageBoxImage.Error)
+                Finally
+                    msg.Dispose()
+                    smtp.Dispose()
                 End Try
             End If
 
@@ -517,12 +521,12 @@ Partial Public Class MailingListWindow
                 OpzFiltro.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -18, Now()), "yyyyMMdd") & "'")
 
             Case 2 ' Fascia 18 - 25
-                OpzFiltro.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -25, Now()), "yyyyMMdd") & "'" _
+                OpzFiltro.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -26, Now()), "yyyyMMdd") & "'" _
                                     & "  AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -18, Now()), "yyyyMMdd") & "'")
 
             Case 3 ' Fascia 26 - 40
                 OpzFiltro.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -40, Now()), "yyyyMMdd") & "'" _
-                                    & "  AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -25, Now()), "yyyyMMdd") & "'")
+                                    & "  AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -26, Now()), "yyyyMMdd") & "'")
 
             Case 4 ' Oltre 40 Anni
                 ' Going back 200 years gives a lower bound that any real birth date passes.
