@@ -195,7 +195,7 @@ Partial Public Class PointsWindow
         '===========================================================================
         Select Case Tipo
             Case MovTipoEnum.AcquistoCliente
-                T_New.Content = 0
+                T_New.Content = FormatNumber(Cli.Punti + Punti_Acquisto(vValore), 2)
             Case MovTipoEnum.CaricoPunti
                 T_New.Content = FormatNumber(Cli.Punti + vValore, 2)
             Case MovTipoEnum.ScaricoPunti
@@ -284,6 +284,20 @@ Partial Public Class PointsWindow
                         T_Val.Focus()
                         Record_Save_Check = False
                     End If
+                Case MovTipoEnum.ScaricoPuntiAssociazione
+                    If 0 + T_Val.Text.Trim > Ass.Punti Then
+                        MessageBox.Show("Il valore inserito è maggiore ai punti dell'associazione.", "Errore", MessageBoxButton.OK, MessageBoxImage.Error)
+                        T_Val.Background = New SolidColorBrush(Colors.LightPink)
+                        T_Val.Focus()
+                        Record_Save_Check = False
+                    End If
+                Case MovTipoEnum.ScaricoCreditoAssociazione
+                    If 0 + T_Val.Text.Trim > Ass.Credito Then
+                        MessageBox.Show("Il valore inserito è maggiore al credito dell'associazione.", "Errore", MessageBoxButton.OK, MessageBoxImage.Error)
+                        T_Val.Background = New SolidColorBrush(Colors.LightPink)
+                        T_Val.Focus()
+                        Record_Save_Check = False
+                    End If
             End Select
         End If
     End Function
@@ -305,21 +319,21 @@ Partial Public Class PointsWindow
             Case MovTipoEnum.CaricoPunti
                 Mov_Punti(Cli, Int(0 + T_Val.Text.Trim), T_Desc.Text.Trim, False, Nothing)
             Case MovTipoEnum.ScaricoPunti
-                ' Multiplying by -1 converts the text and negates it, so a removal reaches
-                ' Mov_Punti as a negative amount.
-                Mov_Punti(Cli, Int(-1 * T_Val.Text.Trim), T_Desc.Text.Trim, False, Nothing)
+                ' The whole points are negated after Int, so a removal reaches Mov_Punti as a
+                ' negative amount no larger than the one entered.
+                Mov_Punti(Cli, -1 * Int(0 + T_Val.Text.Trim), T_Desc.Text.Trim, False, Nothing)
             Case MovTipoEnum.CaricoCredito
-                Mov_Credito(Cli, Int(0 + T_Val.Text.Trim), T_Desc.Text.Trim)
+                Mov_Credito(Cli, 0 + T_Val.Text.Trim, T_Desc.Text.Trim)
             Case MovTipoEnum.ScaricoCredito
-                Mov_Credito(Cli, Int(-1 * T_Val.Text.Trim), T_Desc.Text.Trim)
+                Mov_Credito(Cli, -1 * T_Val.Text.Trim, T_Desc.Text.Trim)
             Case MovTipoEnum.CaricoCreditoAssociazione
-                Mov_Credito(Ass, Int(0 + T_Val.Text.Trim), T_Desc.Text.Trim)
+                Mov_Credito(Ass, 0 + T_Val.Text.Trim, T_Desc.Text.Trim)
             Case MovTipoEnum.ScaricoCreditoAssociazione
-                Mov_Credito(Ass, Int(-1 * T_Val.Text.Trim), T_Desc.Text.Trim)
+                Mov_Credito(Ass, -1 * T_Val.Text.Trim, T_Desc.Text.Trim)
             Case MovTipoEnum.CaricoPuntiAssociazione
                 Mov_Punti(Ass, Int(0 + T_Val.Text.Trim), T_Desc.Text.Trim, False, Nothing)
             Case MovTipoEnum.ScaricoPuntiAssociazione
-                Mov_Punti(Ass, Int(-1 * T_Val.Text.Trim), T_Desc.Text.Trim, False, Nothing)
+                Mov_Punti(Ass, -1 * Int(0 + T_Val.Text.Trim), T_Desc.Text.Trim, False, Nothing)
         End Select
     End Sub
 
