@@ -140,7 +140,7 @@ Public Class db_clienti
             ' Nothing and "" are both not greater than "", so either one skips this lookup. Quotes
             ' are doubled so that a value like D'Amico stays a single SQL literal.
             If card > "" Then
-                Me.Codice = card
+                Me.Card_Tx = card
                 Azioni.Rec_Find(Tabella_Type, Me, Tabella_Nome, " WHERE card_tx = '" & Replace(card, "'", "''") & "'", _
                                 ogg_sql, ogg_ole, ogg_mys)
             End If
