@@ -35,6 +35,9 @@ Public Class gmail
         Catch ex As Exception
             Return False
 
+        Finally
+            mail.Dispose()
+            s.Dispose()
         End Try
 
 
