@@ -636,7 +636,7 @@ Public Class mcard
 
 
         If ret <> MCARD_S_SUCCESS Then
-            DisplayErr("MCardGetAttrib", lReturn)
+            Debug.WriteLine(DisplayErr("MCardGetAttrib", ret))
         Else
             ' Only the first character of the reply is used, so attribute values from 0 to 255 are
             ' read. For example Chr(6) gives 6, which is MCARDTYPE_SLE4442. pbAttr is left
