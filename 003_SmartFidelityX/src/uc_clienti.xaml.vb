@@ -38,6 +38,7 @@ Public Class Uc_Clienti
             Case Database.DbTipoEnum.Access
                 Dim ogg_ole As OleDb.OleDbConnection = Database.Access.Apri_Connessione
                 Dim rs_ass As OleDb.OleDbDataReader = New OleDb.OleDbCommand(sqlstr, ogg_ole).ExecuteReader
+                rs_ass.Close()
                 rs_ass = New OleDb.OleDbCommand(sqlstr, ogg_ole).ExecuteReader
                 While rs_ass.Read
                     Debug.WriteLine(rs_ass("ragsociale"))
@@ -49,6 +50,7 @@ Public Class Uc_Clienti
                 Dim ogg_mys As MySql.Data.MySqlClient.MySqlConnection = Database.MySql.Apri_Connessione
                 Dim cmd_mys As MySql.Data.MySqlClient.MySqlCommand = New MySql.Data.MySqlClient.MySqlCommand(sqlstr, ogg_mys)
                 Dim rs_ass As MySqlDataReader = cmd_mys.ExecuteReader
+                rs_ass.Close()
                 rs_ass = New MySqlCommand(sqlstr, ogg_mys).ExecuteReader
                 While rs_ass.Read
                     Co_Ass.Items.Add(rs_ass("ragsociale"))
@@ -58,6 +60,7 @@ Public Class Uc_Clienti
             Case Database.DbTipoEnum.SqlServer
                 Dim ogg_sql As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
                 Dim rs_ass As SqlClient.SqlDataReader = New SqlClient.SqlCommand(sqlstr, ogg_sql).ExecuteReader
+                rs_ass.Close()
                 rs_ass = New SqlClient.SqlCommand(sqlstr, ogg_sql).ExecuteReader
                 While rs_ass.Read
                     Co_Ass.Items.Add(rs_ass("ragsociale"))
