@@ -115,12 +115,12 @@ Public Class MailingListView
             targetElement = VisualTreeHelper.GetParent(targetElement)
         End While
         If Not targetElement Is Nothing Then
-            ' Both onoff values open the edit window. Any other value does nothing.
+            ' An onoff of 0 opens the edit window, and 1 opens the report window. Any other value does nothing.
             Select Case CType(sender, ListView).SelectedItems(0).Row("onoff")
                 Case 0
                     Call Record_Open_Rec(CType(sender, ListView).SelectedItems(0).Row("id"))
                 Case 1
-                    Call Record_Open_Rec(CType(sender, ListView).SelectedItems(0).Row("id"))
+                    Call Record_Open_Rep(CType(sender, ListView).SelectedItems(0).Row("id"))
             End Select
         Else
             CType(sender, ListView).SelectedIndex = -1
