@@ -40,6 +40,7 @@ Public Class Uc_Stat_Gra
         Dim ogg_Sqlserver As SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione
         Dim ogg_access As OleDb.OleDbConnection = Database.Access.Apri_Connessione
         Dim ogg_mysql As MySql.Data.MySqlClient.MySqlConnection = Database.MySql.Apri_Connessione
+        Try
 
         ' Half-open window [first of this month, first of next month). For March 2024 the bounds
         ' are '20240301000000' and '20240401000000'. dataora is compared as a yyyyMMddHHmmss
@@ -55,6 +56,7 @@ Public Class Uc_Stat_Gra
         L_Sal.Content = FormatNumber(Aggiorna_Stat_Sum("SELECT SUM(punti) AS ris FROM db_clienti WHERE onoff = 1 ", ogg_Sqlserver, ogg_access, ogg_mysql), 2)
         L_Ven.Content = FormatNumber(Aggiorna_Stat_Sum("SELECT SUM(punti) AS ris FROM db_mov WHERE tipo = 'acq' AND dataora >= '" & Format(data_inizio, "yyyyMMdd") & "000000'  AND dataora < '" & Format(data_fine, "yyyyMMdd") & "000000' ", ogg_Sqlserver, ogg_access, ogg_mysql), 2) & " " & My.Application.Opz_Valuta
 
+        Finally
         ' Any of the three connections may be Nothing. Only the one matching Db_Tip is used.
         If ogg_Sqlserver IsNot Nothing Then
             ogg_Sqlserver.Close()
@@ -65,6 +67,7 @@ Public Class Uc_Stat_Gra
         If ogg_mysql IsNot Nothing Then
             ogg_mysql.Close()
         End If
+        End Try
 
 
         ' The chart methods open and close their own connections, so they run after these are
@@ -169,7 +172,7 @@ Public Class Uc_Stat_Gra
             End Select
 
             ' Last day of month_start's month. For February 2024 this is 29.
-            month_end = num_giorni_mese & "/" & month_start.Month & "/" & month_start.Year
+            month_end = New Date(month_start.Year, month_start.Month, num_giorni_mese)
 
             ' The '999999' suffix sorts after any HHmmss on the last day, so that whole day is
             ' included.
@@ -227,7 +230,7 @@ Public Class Uc_Stat_Gra
                     num_giorni_mese = 31
             End Select
 
-            month_end = num_giorni_mese & "/" & month_start.Month & "/" & month_start.Year
+            month_end = New Date(month_start.Year, month_start.Month, num_giorni_mese)
 
 
             month_val_pos = Aggiorna_Stat_Sum("SELECT SUM(punti) AS ris FROM db_mov WHERE (tipo = 'cp' OR tipo = 'acq') AND dataora >= '" & Format(month_start, "yyyyMMdd") & "000000'  AND dataora < '" & Format(month_end, "yyyyMMdd") & "999999' ", ogg_Sqlserver, ogg_access, ogg_mysql)
