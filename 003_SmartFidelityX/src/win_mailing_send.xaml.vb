@@ -123,7 +123,9 @@ Partial Public Class MailingSendWindow
                 ' Only customers with pubblicita 1 or 3 and a non-empty mail are loaded, ordered
                 ' by surname and name. The three database branches differ only in provider.
                 Dim cmd = New OleDb.OleDbCommand("SELECT * FROM db_clienti WHERE (pubblicita = 1 OR pubblicita = 3) AND mail > '' " & where.ToString & " ORDER BY cognome, nome", conn)
-                Dim dr As OleDb.OleDbDataReader = cmd.ExecuteReader
+                Dim dr As OleDb.OleDbDataReader = Nothing
+                Try
+                dr = cmd.ExecuteReader
                 While dr.Read
                     ' Ids already in Mails_Ok are left out, so reopening a campaign resumes where
                     ' it stopped; ids in Mails_Er are not checked and come back into the queue.
@@ -138,8 +140,10 @@ Partial Public Class MailingSendWindow
                         Mails.Add(cli)
                     End If
                 End While
-                dr.Close()
-                conn.Close()
+                Finally
+                    If dr IsNot Nothing Then dr.Close()
+                    conn.Close()
+                End Try
             Case Database.DbTipoEnum.MySql
                 Dim conn = Database.MySql.Apri_Connessione
                 Dim cmd = New MySql.Data.MySqlClient.MySqlCommand("SELECT * FROM db_clienti WHERE (pubblicita = 1 OR pubblicita = 3) AND mail > '' " & where.ToString & " ORDER BY cognome, nome", conn)
@@ -212,13 +216,14 @@ Partial Public Class MailingSendWindow
 
             ' EnableSsl - 0 = NO / 1 = Protocollo su Porta 587 / 2 = Protocollo su Porta Standard
             Select Case Val(My.Application.Opz_Mailing(7))
-                ' 0 and 2 keep the client's default port and no SSL. Only 1 changes the port and
-                ' enables SSL.
+                ' 0 and 2 keep the client's default port. Only 1 changes the port; 1 and 2
+                ' enable SSL.
                 Case Is = 0
                 Case Is = 1
                     smtp.Port = 587
                     smtp.EnableSsl = True
                 Case Is = 2
+                    smtp.EnableSsl = True
             End Select
 
             ' A user name in Opz_Mailing(3) replaces the Windows default credentials with this
@@ -238,6 +243,7 @@ Partial Public Class MailingSendWindow
                 Case Else ' COLLETTIVA
                     Invia_Mail_Gruppo(smtp)
             End Select
+            smtp.Dispose()
 
             ' nmail already points past the last send. At the end this exceeds Maximum, and the
             ' ProgressBar clamps it.
@@ -298,11 +304,11 @@ Partial Public Class MailingSendWindow
     End Sub
     Private Sub Invia_Mail_Singolo(smtp As SmtpClient)
 
+        If nmail >= Mails.Count Then Return
         Dim cli = Mails(nmail)
         Dim msg = New MailMessage
 
         msg.From = New MailAddress(My.Application.Opz_Mailing(0), My.Application.Opz_Mailing(1))
-        msg.To.Add(New MailAddress(cli.Mail, cli.Cognome & " " & cli.Nome))
         ' [cognome], [nome] and [email] are replaced in both subject and body for each recipient.
         ' The batch send does no replacement, because one message goes to everyone.
         msg.Subject = Replace(Replace(Replace(Mail.Oggetto, "[cognome]", cli.Cognome), "[nome]", cli.Nome), "[email]", cli.Mail)
@@ -314,6 +320,7 @@ Partial Public Class MailingSendWindow
         msg.Body = Replace(Replace(Replace(Mail.Corpo, "[cognome]", cli.Cognome), "[nome]", cli.Nome), "[email]", cli.Mail)
         msg.Priority = Mail.Priorita
         Try
+            msg.To.Add(New MailAddress(cli.Mail, cli.Cognome & " " & cli.Nome))
             smtp.Send(msg)
             Mail.Mails_Ok = Mail.Mails_Ok & vbTab & cli.Id & vbTab & cli.Mail & vbTab
             ' "0 +" makes the label's content add as a number.
@@ -342,6 +349,7 @@ Partial Public Class MailingSendWindow
             cli.Nota = ex.Message
             cli.Send = 2
         End Try
+        msg.Dispose()
 
         ' The item is written back, and the list is rebound so the grid shows the new Nota.
         Mails(nmail) = cli
@@ -378,14 +386,13 @@ Partial Public Class MailingSendWindow
         msg.Priority = Mail.Priorita
 
 
-        For i As Integer = nmail To ttm - 1
-
-            Dim cli = Mails(i)
-            msg.Bcc.Add(New MailAddress(cli.Mail, cli.Cognome & " " & cli.Nome))
-
-        Next
-
         Try
+            For i As Integer = nmail To ttm - 1
+
+                Dim cli = Mails(i)
+                msg.Bcc.Add(New MailAddress(cli.Mail, cli.Cognome & " " & cli.Nome))
+
+            Next
             smtp.Send(msg)
             For i As Integer = nmail To ttm - 1
 
@@ -442,6 +449,7 @@ Partial Public Class MailingSendWindow
                 Mails(i) = cli
             Next
         End Try
+        msg.Dispose()
         Liv_Cli.DataContext = Nothing
         Liv_Cli.DataContext = Mails
         ' This equals ttm, the first row of the next batch.
