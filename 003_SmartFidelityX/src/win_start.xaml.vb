@@ -463,9 +463,9 @@ Public Class StartWindow
                 If read = 0 Then Exit Do
             Loop
         Finally
-            exp_file.Close()
-            exp_respose.Close()
-            exp_http.Abort()
+            If Not IsNothing(exp_file) Then exp_file.Close()
+            If Not IsNothing(exp_respose) Then exp_respose.Close()
+            If Not IsNothing(exp_http) Then exp_http.Abort()
         End Try
         Dim info As String
         info = "Aggiornamento Completato, il programma sarà riavviato."
@@ -649,7 +649,7 @@ Public Class StartWindow
                     Dim sqlcmd As System.Data.SqlClient.SqlDataReader = sqlcomm.ExecuteReader()
                     If sqlcmd.Read = True Then
                         pwd = sqlcmd("pwd")
-                        mail = sqlcmd("mail")
+                        mail = sqlcmd("mail").ToString()
                     End If
                     sqlcmd.Close()
                 Case DbTipoEnum.MySql
@@ -658,7 +658,7 @@ Public Class StartWindow
                     Dim mySqlcmd As Global.MySql.Data.MySqlClient.MySqlDataReader = mySqlcomm.ExecuteReader()
                     If mySqlcmd.Read = True Then
                         pwd = mySqlcmd("pwd")
-                        mail = mySqlcmd("mail")
+                        mail = mySqlcmd("mail").ToString()
                     End If
                     mySqlcmd.Close()
                 Case DbTipoEnum.Access
@@ -667,7 +667,7 @@ Public Class StartWindow
                     Dim accesscmd As OleDb.OleDbDataReader = accesscomm.ExecuteReader()
                     If accesscmd.Read = True Then
                         pwd = accesscmd("pwd")
-                        mail = accesscmd("mail")
+                        mail = accesscmd("mail").ToString()
                     End If
                     accesscmd.Close()
             End Select
