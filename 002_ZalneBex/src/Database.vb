@@ -314,12 +314,10 @@ Public Class Database
                 If find_campo = False Then
                     Dim cre_campi As String = Database.Azioni.Struttura(tabella_campi)
                     ' The definition of a missing column is cut out of the full Struttura text:
-                    ' from the first case-insensitive match of the column name up to the next
+                    ' from the entry that begins with the column name up to the next
                     ' comma. Example: "id INT IDENTITY(1, 1) NOT NULL, nome NVARCHAR(50) NULL,
-                    ' testo NTEXT NULL" for missing "testo" gives "testo NTEXT NULL". A column
-                    ' name must not appear inside an earlier column's text, or the wrong fragment
-                    ' is taken.
-                    Dim ele_creare As String = Mid(cre_campi, InStr(cre_campi, ele_campo(0).ToLower, CompareMethod.Text))
+                    ' testo NTEXT NULL" for missing "testo" gives "testo NTEXT NULL".
+                    Dim ele_creare As String = Mid(cre_campi, InStr(", " & cre_campi, ", " & ele_campo(0).ToLower & " ", CompareMethod.Text))
                     If InStr(ele_creare, ",", CompareMethod.Text) > 0 Then ele_creare = Mid(ele_creare, 1, InStr(ele_creare, ",", CompareMethod.Text) - 1)
 
                     sql_cmd = New SqlCommand("ALTER TABLE " & tabella & " ADD " & ele_creare, ogg_sql)
@@ -507,7 +505,7 @@ Public Class Database
 
                 If find_campo = False Then
                     Dim cre_campi As String = Database.Azioni.Struttura(tabella_campi)
-                    Dim ele_creare As String = Mid(cre_campi, InStr(cre_campi, ele_campo(0).ToLower, CompareMethod.Text))
+                    Dim ele_creare As String = Mid(cre_campi, InStr(", " & cre_campi, ", " & ele_campo(0).ToLower & " ", CompareMethod.Text))
                     If InStr(ele_creare, ",", CompareMethod.Text) > 0 Then ele_creare = Mid(ele_creare, 1, InStr(ele_creare, ",", CompareMethod.Text) - 1)
 
                     mys_cmd = New MySqlCommand("ALTER TABLE " & tabella & " ADD " & ele_creare, ogg_mys)
@@ -728,7 +726,7 @@ Public Class Database
 
                 If find_campo = False Then
                     Dim cre_campi As String = Database.Azioni.Struttura(tabella_campi)
-                    Dim ele_creare As String = Mid(cre_campi, InStr(cre_campi, ele_campo(0).ToLower, CompareMethod.Text))
+                    Dim ele_creare As String = Mid(cre_campi, InStr(", " & cre_campi, ", " & ele_campo(0).ToLower & " ", CompareMethod.Text))
                     If InStr(ele_creare, ",", CompareMethod.Text) > 0 Then ele_creare = Mid(ele_creare, 1, InStr(ele_creare, ",", CompareMethod.Text) - 1)
 
                     ole_cmd = New OleDbCommand("ALTER TABLE " & tabella & " ADD " & ele_creare, ogg_ole)
