@@ -13,12 +13,12 @@ Public Class Web
         Dim byteString As String
 
         wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded; charset=""utf-8""")
-        ' ASCII encoding turns any non-ASCII character into "?".
-        bytes = System.Text.Encoding.ASCII.GetBytes(txtpost)
+        ' UTF-8 encoding, matching the charset declared in the header.
+        bytes = System.Text.Encoding.UTF8.GetBytes(txtpost)
 
         Try
             Dim reply As Byte() = wc.UploadData(link, "POST", bytes)
-            byteString = System.Text.Encoding.ASCII.GetString(reply)
+            byteString = System.Text.Encoding.UTF8.GetString(reply)
             Return byteString
         Catch ex As Exception
             Return "err: " + ex.Message
