@@ -368,13 +368,15 @@ Partial Public Class ClientWindow
                     Sc.UseDefaultCredentials = True
                     'Porta
                     Select Case Val(My.Application.Opz_Mailing(7))
-                        ' Mode 1 uses port 587 with SSL. Modes 0, 2 and any other value keep the
-                        ' client's default port without SSL. Val returns 0 for non-numeric text.
+                        ' Mode 1 uses port 587 with SSL, and mode 2 SSL on the client's default port.
+                        ' Mode 0 and any other value keep the default port without SSL. Val
+                        ' returns 0 for non-numeric text.
                         Case Is = 0
                         Case Is = 1
                             Sc.Port = 587
                             Sc.EnableSsl = True
                         Case Is = 2
+                            Sc.EnableSsl = True
                     End Select
 
                     ' When a user name is set, default credentials are switched off and that user

@@ -1628,6 +1628,7 @@ Public Class Base
                 sMailServer.Port = 587
                 sMailServer.EnableSsl = True
             Case 2 '''SSL
+                sMailServer.EnableSsl = True
 
         End Select
 

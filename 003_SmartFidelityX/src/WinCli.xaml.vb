@@ -377,13 +377,14 @@ Partial Public Class ClientWindow
         End If
 
         ' Val returns 0 for text that is not a number. Modes 0 and 2 keep the SmtpClient default
-        ' port 25. Mode 1 moves to 587 with TLS.
+        ' port 25. Mode 1 moves to 587 with TLS, and mode 2 uses SSL on the default port.
         Select Case Val(My.Application.Opz_Mailing(7))
             Case 0 'SMTP NORMALE
             Case 1 'SMTP SSL
                 client.Port = 587
                 client.EnableSsl = True
             Case 2
+                client.EnableSsl = True
         End Select
 
         Using message As New System.Net.Mail.MailMessage

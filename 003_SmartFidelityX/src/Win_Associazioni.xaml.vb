@@ -712,8 +712,8 @@ Leggi_Ancora:
             emailClient.Credentials = New System.Net.NetworkCredential(My.Application.Opz_Mailing(3), My.Application.Opz_Mailing(4))
         End If
 
-        ' Channel 1 means port 587 with SSL. Channels 0 and 2 keep SmtpClient's default port 25
-        ' without SSL.
+        ' Channel 1 means port 587 with SSL, and channel 2 SSL on SmtpClient's default port 25.
+        ' Channel 0 keeps port 25 without SSL.
         Dim port_n As Double = Microsoft.VisualBasic.Val(My.Application.Opz_Mailing(7))
         If port_n = 0 Then
             ' Nessun Canale Attivato
@@ -721,7 +721,7 @@ Leggi_Ancora:
             emailClient.Port = 587
             emailClient.EnableSsl = True
         ElseIf port_n = 2 Then
-            ' Problema su SMTP Critpato STARTLS
+            emailClient.EnableSsl = True
         End If
         '
         Dim message As New System.Net.Mail.MailMessage()
@@ -968,7 +968,7 @@ Leggi_Ancora:
             emailClient.Port = 587
             emailClient.EnableSsl = True
         ElseIf port_n = 2 Then
-            ' Problema su SMTP Critpato STARTLS
+            emailClient.EnableSsl = True
         End If
 
         If My.Application.Opz_Mailing(3) > "" Then
