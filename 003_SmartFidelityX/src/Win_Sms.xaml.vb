@@ -389,17 +389,17 @@ Partial Public Class SmsWindow
         Dim Sql As New System.Text.StringBuilder
         ' Single quotes are doubled because the city name is embedded directly in the SQL text.
         If Co_Res.SelectedIndex > 0 Then Sql.Append(" AND citta = '" & Replace(Co_Res.Text, "'", "''") & "' ")
-        ' Both bounds are inclusive, so a birth date exactly 18, 25 or 40 years ago falls in two
+        ' Both bounds are inclusive, so a birth date exactly 18, 26 or 40 years ago falls in two
         ' adjacent bands. The "> ''" test keeps out customers with no birth date stored.
         Select Case AgeCombo.SelectedIndex
             Case 1 '0-17
                 Sql.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -18, Now), "yyyyMMdd") & "'")
             Case 2 '18-25
-                Sql.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -25, Now), "yyyyMMdd") &
+                Sql.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -26, Now), "yyyyMMdd") &
                                                 "'  AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -18, Now), "yyyyMMdd") & "'")
             Case 3 '26-40
                 Sql.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -40, Now), "yyyyMMdd") &
-                                                "'  AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -25, Now), "yyyyMMdd") & "'")
+                                                "'  AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -26, Now), "yyyyMMdd") & "'")
             Case 4 '40+
                 Sql.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -200, Now), "yyyyMMdd") &
                                                 "' AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -40, Now), "yyyyMMdd") & "'")

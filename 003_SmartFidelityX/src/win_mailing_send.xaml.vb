@@ -90,9 +90,9 @@ Partial Public Class MailingSendWindow
                     ' those born on or after the day 18 years ago.
                     where.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -18, Now), "yyyyMMdd") & "'")
                 Case "18-25"
-                    where.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -25, Now), "yyyyMMdd") & "' " & " AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -18, Now), "yyyyMMdd") & "'")
+                    where.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -26, Now), "yyyyMMdd") & "' " & " AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -18, Now), "yyyyMMdd") & "'")
                 Case "26-39"
-                    where.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -40, Now), "yyyyMMdd") & "' " & " AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -25, Now), "yyyyMMdd") & "'")
+                    where.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -40, Now), "yyyyMMdd") & "' " & " AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -26, Now), "yyyyMMdd") & "'")
                 Case "40+"
                     where.Append(" AND data_nasc > '' AND data_nasc >= '" & Format(DateAdd(DateInterval.Year, -200, Now), "yyyyMMdd") & "' AND data_nasc <= '" & Format(DateAdd(DateInterval.Year, -40, Now), "yyyyMMdd") & "'")
             End Select
