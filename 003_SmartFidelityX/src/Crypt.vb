@@ -102,7 +102,7 @@ Public Class Crypt
 
         Try
             Do While intPosition > 0
-                intPosition = InStr(intPosition, vstrStringWithNulls, vbNullChar)
+                intPosition = InStr(intPosition, strBuff, vbNullChar)
 
                 If intPosition > 0 Then
                     strBuff = Left$(strBuff, intPosition - 1) & _
