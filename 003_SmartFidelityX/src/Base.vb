@@ -316,7 +316,8 @@ Public Class Base
 
         If filtro.Trim > "" Then
             If Mid(filtro, 1, 1) = "'" Then
-                filtro = Mid(filtro, 2, filtro.Length - 2)
+                filtro = Mid(filtro, 2)
+                If filtro.EndsWith("'") Then filtro = Mid(filtro, 1, filtro.Length - 1)
                 filtro_query.Append(" AND (" & campo & " = '" & Replace(filtro, "'", "''") & "') ")
             Else
                 If InStr(filtro, "+") > 0 Then
