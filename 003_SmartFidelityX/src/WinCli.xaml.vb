@@ -388,16 +388,15 @@ Partial Public Class ClientWindow
         End Select
 
         Using message As New System.Net.Mail.MailMessage
-        ' An address that MailAddress rejects throws here, outside the Try, so the caller gets an
-        ' exception instead of False.
+        ' An address that MailAddress rejects, like any send failure, becomes False, and the
+        ' exception detail is dropped.
+        Try
         message.From = New System.Net.Mail.MailAddress(My.Application.Opz_Mailing(0), My.Application.Opz_Mailing(1)) 'MITTENTE
         message.To.Add(New System.Net.Mail.MailAddress(Cliente.Mail, Cliente.Cognome & " " & Cliente.Nome))
         message.Subject = oggetto
         message.IsBodyHtml = True
         message.Body = testo
 
-        ' Any send failure becomes False, and the exception detail is dropped.
-        Try
             client.Send(message)
             Return True
         Catch 'ERRORE NELL'INVIO DELLA MAIL
