@@ -1640,6 +1640,8 @@ Public Class Base
 
         Dim mail As New System.Net.Mail.MailMessage
 
+        ' An address that MailAddress rejects gives False, as a failed send does.
+        Try
         mail.From = New System.Net.Mail.MailAddress(My.Application.Opz_Mailing(0), My.Application.Opz_Mailing(1))
         mail.To.Add(New System.Net.Mail.MailAddress(cli.Mail, cli.Cognome & " " & cli.Nome))
 
@@ -1649,7 +1651,6 @@ Public Class Base
         mail.Priority = Net.Mail.MailPriority.Normal
 
         ''''invio la mail
-        Try
             sMailServer.Send(mail)
             Return True
         Catch ex As Exception

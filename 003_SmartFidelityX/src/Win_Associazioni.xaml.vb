@@ -725,13 +725,14 @@ Leggi_Ancora:
         End If
         '
         Dim message As New System.Net.Mail.MailMessage()
+        ' Any failure, a rejected address included, is turned into False; the caller shows a
+        ' single generic error message.
+        Try
         message.From = New System.Net.Mail.MailAddress(My.Application.Opz_Mailing(0), My.Application.Opz_Mailing(1))
         message.To.Add(New System.Net.Mail.MailAddress(ogg_ass.Mail, ogg_ass.RagSociale))
         message.Subject = oggetto
         message.IsBodyHtml = True
         message.Body = testo
-        ' Any send failure is turned into False; the caller shows a single generic error message.
-        Try
             emailClient.Send(message)
             Return True
         Catch
