@@ -21,7 +21,7 @@ internal sealed class Module1
 		{
 			// Without an argument the file name used is the text "4000", which is appended
 			// straight to the base directory.
-			Aggiorna(global::Microsoft.VisualBasic.CompilerServices.Conversions.ToString(4000));
+			Aggiorna("4000");
 		}
 	}
 

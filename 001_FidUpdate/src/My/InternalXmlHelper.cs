@@ -47,7 +47,7 @@ internal sealed partial class InternalXmlHelper
 	{
 		foreach (global::System.Xml.Linq.XElement item in source)
 		{
-			return (string?)(global::System.String?)item.Attribute(name);
+			return (string?)item.Attribute(name);
 		}
 		return null;
 	}
@@ -68,7 +68,7 @@ internal sealed partial class InternalXmlHelper
 	[global::System.Runtime.CompilerServices.SpecialName]
 	public static string? get_AttributeValue(global::System.Xml.Linq.XElement source, global::System.Xml.Linq.XName name)
 	{
-		return (string?)(global::System.String?)source.Attribute(name);
+		return (string?)source.Attribute(name);
 	}
 
 	[global::System.Runtime.CompilerServices.SpecialName]

@@ -17,8 +17,7 @@ internal sealed class Resources
 		{
 			if (object.ReferenceEquals(resourceMan, null))
 			{
-				global::System.Resources.ResourceManager resourceManager = new global::System.Resources.ResourceManager("FidUpdate.Resources", typeof(global::FidUpdate.My.Resources.Resources).Assembly);
-				resourceMan = resourceManager;
+				resourceMan = new global::System.Resources.ResourceManager("FidUpdate.Resources", typeof(global::FidUpdate.My.Resources.Resources).Assembly);
 			}
 			return resourceMan;
 		}
