@@ -18,7 +18,7 @@ Public Class mcard
     Const MCARD_ATTR_TYPE As Integer = &H0
 
     Const SCARD_CODE_BASE As Integer = &H80100000
-    Const COSTOMER_CODE_FLAG As Integer = &H20000000
+    Const CUSTOMER_CODE_FLAG As Integer = &H20000000
     Const MCARD_OFFSET As Integer = &H800
     Const MCARD_E_OFFSET As Integer = &H0
     Const MCARD_W_OFFSET As Integer = &H65
@@ -27,7 +27,7 @@ Public Class mcard
     ''' &amp;HA0100800 and the warnings at &amp;HA0100865. For example MCARD_E_UNKNOWN_CARD is
     ''' &amp;HA0100805 and MCARD_W_PIN_VERIFY_FAILED is &amp;HA0100877.
     ''' </summary>
-    Const MCARD_CODE_BASE As Integer = (SCARD_CODE_BASE + COSTOMER_CODE_FLAG + MCARD_OFFSET)
+    Const MCARD_CODE_BASE As Integer = (SCARD_CODE_BASE + CUSTOMER_CODE_FLAG + MCARD_OFFSET)
     Const MCARD_E_CODE_BASE As Integer = (MCARD_CODE_BASE + MCARD_E_OFFSET)
     Const MCARD_W_CODE_BASE As Integer = (MCARD_CODE_BASE + MCARD_W_OFFSET)
 
