@@ -1515,6 +1515,14 @@ Public Class Base
         End Try
     End Function
 
+    ' Whole years lived by today. DateDiff by year counts the calendar year boundaries crossed, so
+    ' one year is taken off while this year's birthday is still to come.
+    Public Shared Function Eta(ByVal nascita As Date) As Long
+        Dim anni As Long = DateDiff(DateInterval.Year, nascita, Today)
+        If nascita.AddYears(CInt(anni)) > Today Then anni = anni - 1
+        Return anni
+    End Function
+
     ' Points earned by a purchase, shared by the cash desk and the client record. Opz_arrotonda
     ' selects the rounding: 0 keeps two decimals, 2 drops the fraction, 1 rounds any fraction up.
     ' Points are Opz_Punti per Opz_Punti_val spent. With 1 point per 10 and a purchase of 25 the

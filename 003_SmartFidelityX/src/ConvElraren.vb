@@ -36,11 +36,7 @@ Public Class ConvElraren : Implements IValueConverter
                     ' month and 7-8 the day, so "19850312" becomes 12 March 1985. "0 +" forces
                     ' each piece to a number.
                     Dim datanascita As New Date(0 + Mid(stValue, 1, 4), 0 + Mid(stValue, 5, 2), 0 + Mid(stValue, 7, 2))
-                    ' DateDiff with DateInterval.Year counts year boundaries crossed, so one year
-                    ' is taken off while this year's birthday is still to come, as in Stampe.
-                    Dim anni As Long = DateDiff(DateInterval.Year, datanascita, Today)
-                    If datanascita.AddYears(CInt(anni)) > Today Then anni = anni - 1
-                    Return anni
+                    Return Base.Eta(datanascita)
                 End If
             ElseIf stParameter = "comp_eta" Then
                 Dim stValue As String : stValue = value

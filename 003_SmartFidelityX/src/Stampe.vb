@@ -302,12 +302,7 @@ Public Class Stampe
                                0 + Mid(row("data_nasc"), 1, 4), _
                                0 + Mid(row("data_nasc"), 5, 2), _
                                0 + Mid(row("data_nasc"), 7, 2))
-                            ' DateDiff by year counts the calendar year boundaries crossed, so one
-                            ' year is taken off while this year's birthday is still to come.
-                            Dim oggi As DateTime = Now.Date
-                            Dim anni As Long = DateDiff(DateInterval.Year, ndata, oggi)
-                            If ndata.AddYears(CInt(anni)) > oggi Then anni = anni - 1
-                            Dim eta As String = anni.ToString
+                            Dim eta As String = Base.Eta(ndata).ToString
                             Return eta
                         End If
 
