@@ -81,18 +81,16 @@ Partial Public Class Win_Cliente_Amico
         Dim ca As New db_clienti(Me.Tag, cn, cn1, cn2, "", "")
 
 
-        Dim ok As Boolean = False
         If ca.Id > 0 Then
             ca.Amico = id
             ca.Rec_Mod(cn, cn1, cn2)
-            ok = True
         End If
 
         If Not cn Is Nothing Then cn.Close()
         If Not cn1 Is Nothing Then cn1.Close()
         If Not cn2 Is Nothing Then cn2.Close()
 
-        Return ok
+        Return ca.Id > 0
     End Function
 
     Sub Archivio()
