@@ -1004,7 +1004,7 @@ Public Class Base
 
     End Sub
 
-    Public Shared Sub Archivio(ByVal query As String, ByVal max As String, ByVal lb As ListBox)
+    Public Shared Sub Archivio(ByVal query As String, ByVal max As String, ByVal lb As ListBox, ByVal ParamArray valori() As String)
 
 
         Select Case My.Application.Db_Tip
@@ -1013,6 +1013,7 @@ Public Class Base
                 If max > 0 Then query = Replace(query, "SELECT ", "SELECT TOP " & max & " ")
                 Dim ogg_ds As New DataSet
                 Dim ogg_da As New SqlDataAdapter(query, ogg_sql)
+                For n As Integer = 0 To valori.Length - 1 : ogg_da.SelectCommand.Parameters.AddWithValue("@p" & n, valori(n)) : Next
                 Dim com_bu As New SqlClient.SqlCommandBuilder(ogg_da)
                 ogg_da.Fill(ogg_ds)
                 lb.DataContext = ogg_ds.Tables(0)
@@ -1023,6 +1024,7 @@ Public Class Base
                 If max > 0 Then query = query & " LIMIT 0 , " & max
                 Dim ogg_ds As New DataSet
                 Dim ogg_da = New MySqlDataAdapter(query, ogg_mys)
+                For n As Integer = 0 To valori.Length - 1 : ogg_da.SelectCommand.Parameters.AddWithValue("@p" & n, valori(n)) : Next
                 Dim com_bu = New MySqlCommandBuilder(ogg_da)
                 ogg_da.Fill(ogg_ds)
                 lb.DataContext = ogg_ds.Tables(0)
@@ -1032,6 +1034,7 @@ Public Class Base
                 If max > 0 Then query = Replace(query, "SELECT ", "SELECT TOP " & max & " ")
                 Dim ogg_ds As New DataSet
                 Dim ogg_da As New OleDb.OleDbDataAdapter(query, ogg_ole)
+                For n As Integer = 0 To valori.Length - 1 : ogg_da.SelectCommand.Parameters.AddWithValue("@p" & n, valori(n)) : Next
                 Dim com_bu As New OleDb.OleDbCommandBuilder(ogg_da)
                 ogg_da.Fill(ogg_ds)
                 lb.DataContext = ogg_ds.Tables(0)

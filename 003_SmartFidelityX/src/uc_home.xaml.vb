@@ -124,11 +124,12 @@ Partial Public Class Uc_Home
 
         If T_Filtri.Text.Trim > "" Then
 
-            ' The same trimmed text is matched anywhere in cognome, nome or codice, with single
-            ' quotes doubled for the SQL literal.
-            Dim filtri As String = " WHERE cognome LIKE '%" & Replace(T_Filtri.Text.Trim, "'", "''") & "%' OR nome LIKE '%" & Replace(T_Filtri.Text.Trim, "'", "''") & "%' OR codice LIKE '%" & Replace(T_Filtri.Text.Trim, "'", "''") & "%' "
+            ' The same trimmed text is matched anywhere in cognome, nome or codice, passed as a
+            ' parameter.
+            Dim filtri As String = " WHERE cognome LIKE @p0 OR nome LIKE @p1 OR codice LIKE @p2 "
+            Dim testo As String = "%" & T_Filtri.Text.Trim & "%"
 
-            Base.Archivio("SELECT * FROM db_clienti " & filtri.ToString, 500, Lb_Clienti)
+            Base.Archivio("SELECT * FROM db_clienti " & filtri.ToString, 500, Lb_Clienti, testo, testo, testo)
 
             Select Case Lb_Clienti.Items.Count
                 Case Is <= 0
