@@ -1119,7 +1119,8 @@ Partial Public Class Uc_Home
 
         End If
 
-        If allarme.Id > 0 Then
+        ' With no customer on the card there is no one to send to.
+        If allarme.Id > 0 And cliente.Id > 0 Then
 
             Dim al_id As Integer = allarme.Id
             ' Index 0 is the SMS body and index 1 the mail body, split on the tab.
