@@ -1581,36 +1581,26 @@ Partial Public Class Uc_Home
 
                     ElseIf ora_daI = "NO" And ora_aI <> "NO" Then
 
-                        If Val(data.Hour) <= Val(ora_aI) Then
-                            If Val(data.Minute) <= Val(ora_aF) Then
-                                punti += rs.Item("punti")
-                                sconto += rs.Item("sconto")
-                                arr_id.Add(rs.Item("id"))
-                            End If
+                        If data.Hour * 60 + data.Minute <= Val(ora_aI) * 60 + Val(ora_aF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
 
                     ElseIf ora_daI <> "NO" And ora_aI = "NO" Then
 
-                        If Val(data.Hour) >= Val(ora_daI) Then
-                            If Val(data.Minute) >= Val(ora_daF) Then
-                                punti += rs.Item("punti")
-                                sconto += rs.Item("sconto")
-                                arr_id.Add(rs.Item("id"))
-                            End If
+                        If data.Hour * 60 + data.Minute >= Val(ora_daI) * 60 + Val(ora_daF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
 
                     ElseIf ora_daI <> "NO" And ora_aI <> "NO" Then
 
-                        If Val(data.Hour) >= Val(ora_daI) Then
-                            If Val(data.Minute) >= Val(ora_daF) Then
-                                If Val(data.Hour) <= Val(ora_aI) Then
-                                    If Val(data.Minute) >= Val(ora_daF) Then
-                                        punti += rs.Item("punti")
-                                        sconto += rs.Item("sconto")
-                                        arr_id.Add(rs.Item("id"))
-                                    End If
-                                End If
-                            End If
+                        If data.Hour * 60 + data.Minute >= Val(ora_daI) * 60 + Val(ora_daF) And data.Hour * 60 + data.Minute <= Val(ora_aI) * 60 + Val(ora_aF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
 
 
@@ -1706,32 +1696,22 @@ Partial Public Class Uc_Home
                         sconto += rs.Item("sconto")
                         arr_id.Add(rs.Item("id"))
                     ElseIf ora_daI = "NO" And ora_aI <> "NO" Then
-                        If Val(data.Hour) <= Val(ora_aI) Then
-                            If Val(data.Minute) <= Val(ora_aF) Then
-                                punti += rs.Item("punti")
-                                sconto += rs.Item("sconto")
-                                arr_id.Add(rs.Item("id"))
-                            End If
+                        If data.Hour * 60 + data.Minute <= Val(ora_aI) * 60 + Val(ora_aF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
                     ElseIf ora_daI <> "NO" And ora_aI = "NO" Then
-                        If Val(data.Hour) >= Val(ora_daI) Then
-                            If Val(data.Minute) >= Val(ora_daF) Then
-                                punti += rs.Item("punti")
-                                sconto += rs.Item("sconto")
-                                arr_id.Add(rs.Item("id"))
-                            End If
+                        If data.Hour * 60 + data.Minute >= Val(ora_daI) * 60 + Val(ora_daF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
                     ElseIf ora_daI <> "NO" And ora_aI <> "NO" Then
-                        If Val(data.Hour) >= Val(ora_daI) Then
-                            If Val(data.Minute) >= Val(ora_daF) Then
-                                If Val(data.Hour) <= Val(ora_aI) Then
-                                    If Val(data.Minute) >= Val(ora_daF) Then
-                                        punti += rs.Item("punti")
-                                        sconto += rs.Item("sconto")
-                                        arr_id.Add(rs.Item("id"))
-                                    End If
-                                End If
-                            End If
+                        If data.Hour * 60 + data.Minute >= Val(ora_daI) * 60 + Val(ora_daF) And data.Hour * 60 + data.Minute <= Val(ora_aI) * 60 + Val(ora_aF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
                     End If
 
@@ -1825,32 +1805,22 @@ Partial Public Class Uc_Home
                         sconto += rs.Item("sconto")
                         arr_id.Add(rs.Item("id"))
                     ElseIf ora_daI = "NO" And ora_aI <> "NO" Then
-                        If Val(data.Hour) <= Val(ora_aI) Then
-                            If Val(data.Minute) <= Val(ora_aF) Then
-                                punti += rs.Item("punti")
-                                sconto += rs.Item("sconto")
-                                arr_id.Add(rs.Item("id"))
-                            End If
+                        If data.Hour * 60 + data.Minute <= Val(ora_aI) * 60 + Val(ora_aF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
                     ElseIf ora_daI <> "NO" And ora_aI = "NO" Then
-                        If Val(data.Hour) >= Val(ora_daI) Then
-                            If Val(data.Minute) >= Val(ora_daF) Then
-                                punti += rs.Item("punti")
-                                sconto += rs.Item("sconto")
-                                arr_id.Add(rs.Item("id"))
-                            End If
+                        If data.Hour * 60 + data.Minute >= Val(ora_daI) * 60 + Val(ora_daF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
                     ElseIf ora_daI <> "NO" And ora_aI <> "NO" Then
-                        If Val(data.Hour) >= Val(ora_daI) Then
-                            If Val(data.Minute) >= Val(ora_daF) Then
-                                If Val(data.Hour) <= Val(ora_aI) Then
-                                    If Val(data.Minute) >= Val(ora_daF) Then
-                                        punti += rs.Item("punti")
-                                        sconto += rs.Item("sconto")
-                                        arr_id.Add(rs.Item("id"))
-                                    End If
-                                End If
-                            End If
+                        If data.Hour * 60 + data.Minute >= Val(ora_daI) * 60 + Val(ora_daF) And data.Hour * 60 + data.Minute <= Val(ora_aI) * 60 + Val(ora_aF) Then
+                            punti += rs.Item("punti")
+                            sconto += rs.Item("sconto")
+                            arr_id.Add(rs.Item("id"))
                         End If
                     End If
 
