@@ -601,6 +601,7 @@ Public Class HomeWindow
                         Dim allarme As String()
                         Dim tipo_invio_a As Application.ALLARMI_TIPO
                         Do While rs.Read = True
+                            clienteok_mail = False : clienteok_sms = False
                             Select Case rs("pubblicita")
                                 Case 1
                                     If rs("mail") > "" Then
