@@ -257,6 +257,9 @@ Public Class Check
             If min > 0 And tbox.Text.Trim.Length < min Then
                 tbox.Tag = "er"
             End If
+            If max > 0 And tbox.Text.Trim.Length > max Then
+                tbox.Tag = "er"
+            End If
         End If
         If tbox.Tag = "er" Or tbox.Tag = "er1" Or tbox.Tag = "er2" Then
             MessageBox.Show("Non è stato compilato il campo obbligatorio " + nome.ToUpper + ".", "Errore Compilazione", MessageBoxButton.OK, MessageBoxImage.Error)
