@@ -59,9 +59,16 @@ Partial Public Class Skin_Action
         Bt.Source = New BitmapImage(New Uri("/SmartFidelityX;component/Img/Win/nor.png", UriKind.Relative))
     End Sub
 
+    ' Bounds of each window before Btn_Max_Click stretched it, put back by Btn_Nor_Click.
+    Private Bounds As New Dictionary(Of Window, Rect)
+
     Private Sub Btn_Nor_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim myWin As Window = Window.GetWindow(DirectCast(sender, DependencyObject))
         myWin.WindowState = WindowState.Normal
+        If Bounds.ContainsKey(myWin) Then
+            myWin.Left = Bounds(myWin).Left : myWin.Top = Bounds(myWin).Top : myWin.Width = Bounds(myWin).Width : myWin.Height = Bounds(myWin).Height
+            Bounds.Remove(myWin)
+        End If
     End Sub
 
     Private Sub Btn_Max_MouseEnter(sender As Object, e As System.Windows.Input.MouseEventArgs)
@@ -76,9 +83,11 @@ Partial Public Class Skin_Action
 
     ''' <summary>
     ''' This stretches the window to the work area by position and size, leaving WindowState
-    ''' unchanged, so Btn_Nor_Click does not undo it.
+    ''' unchanged. The earlier bounds are kept for Btn_Nor_Click.
     ''' </summary>
     Private Sub Btn_Max_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        Dim myWin As Window = Window.GetWindow(DirectCast(sender, DependencyObject))
+        If Not Bounds.ContainsKey(myWin) Then Bounds(myWin) = New Rect(myWin.Left, myWin.Top, myWin.Width, myWin.Height)
         Window.GetWindow(DirectCast(sender, DependencyObject)).Left = SystemParameters.WorkArea.Left
         Window.GetWindow(DirectCast(sender, DependencyObject)).Top = SystemParameters.WorkArea.Top
         Window.GetWindow(DirectCast(sender, DependencyObject)).Width = SystemParameters.WorkArea.Width
