@@ -176,6 +176,9 @@ Partial Public Class GroupWindow
         Else
             T_Sco.Tag = ""
         End If
+        ' Credito and Punti must be numbers, or the save can't convert them.
+        If T_Cre.Text > "" AndAlso Not IsNumeric(T_Cre.Text) Then T_Cre.Tag = "er" : ris = False Else T_Cre.Tag = ""
+        If T_Pun.Text > "" AndAlso Not IsNumeric(T_Pun.Text) Then T_Pun.Tag = "er" : ris = False Else T_Pun.Tag = ""
         '
         Return ris
     End Function
