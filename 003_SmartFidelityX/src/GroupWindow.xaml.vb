@@ -35,7 +35,7 @@ Partial Public Class GroupWindow
         If IsMod Then
             If MessageBox.Show("La Scheda Convenzione è Stata Modificata. Volete Salvare i Dati prima di Chiudere?", "Salva Scheda", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
                 If Record_Save_Check() Then
-                    Call Record_Save()
+                    Call Record_Save(False)
                 Else
                     '
                     MessageBox.Show("Si sono verificati degli errori durante la fase di salvataggio", "Salvataggio", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -186,7 +186,7 @@ Partial Public Class GroupWindow
     '###################################################################################################
     '# Inserimento Nuovo Record / Modifica Record
     '###################################################################################################
-    Private Sub Record_Save()
+    Private Sub Record_Save(Optional ByVal chiudi As Boolean = True)
         Dim dbc As System.Data.SqlClient.SqlConnection = Database.SqlServer.Apri_Connessione()
         Dim dbc1 As System.Data.OleDb.OleDbConnection = Database.Access.Apri_Connessione()
         Dim dbc2 As MySql.Data.MySqlClient.MySqlConnection = Database.MySql.Apri_Connessione()
@@ -260,7 +260,9 @@ Partial Public Class GroupWindow
         My.Application.Gruppi_Load("win")
         ' Impostazione Convenzione da Richiamare
         My.Application.temp_convenzione = T_Nom.Text
-        Me.Close()
+        IsMod = False
+        ' From Closing the window is already closing.
+        If chiudi Then Me.Close()
 
     End Sub
 
